@@ -1,7 +1,6 @@
 Imports System.IO
 
 Partial Public Class HandyFunctionsclass
-    Dim game As GameClass
 
     Public Sub Unzip(ByVal ZipFile As String)
 #If PoloBuild = 0 Then

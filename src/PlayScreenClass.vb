@@ -96,7 +96,7 @@ Public Class PlayScreenClass
                 ' sent to that window. The first window in list order that contains the point
                 ' takes the click, and no other window sees it.
                 If (x > WindowX(i)) And (x < (WindowX(i) + WindowW(i))) And (y > WindowY(i)) And (y < (WindowY(i) + WindowH(i))) Then
-                    r = WindowList.Item(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
+                    r = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
                     WindowFlag(i) = r.Flag
 
                     If r.Counter > -1 Then
@@ -114,51 +114,51 @@ Public Class PlayScreenClass
 
                             If r.CommandType(j) = 4 Then
                                 If r.CommandData(j) = 18 Then  'prod
-                                    WindowList.Item(GetNr(WLeft)).DoRefresh()
+                                    WindowList(GetNr(WLeft)).DoRefresh()
                                     WindowFlag(GetNr(WLeft)) = True
                                 End If
                                 If r.CommandData(j) = 40 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                 End If
                                 If r.CommandData(j) = 20 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                 End If
                                 If r.CommandData(j) = 12 Then
-                                    WindowList.Item(GetNr(WRight)).DoRefresh()
+                                    WindowList(GetNr(WRight)).DoRefresh()
                                     WindowFlag(GetNr(WRight)) = True
                                 End If
                                 If r.CommandData(j) = 53 Then
-                                    WindowList.Item(GetNr(WRight)).DoRefresh()
+                                    WindowList(GetNr(WRight)).DoRefresh()
                                     WindowFlag(GetNr(WRight)) = True
                                 End If
                                 If r.CommandData(j) = 52 Then
-                                    WindowList.Item(GetNr(WRight)).DoRefresh()
+                                    WindowList(GetNr(WRight)).DoRefresh()
                                     WindowFlag(GetNr(WRight)) = True
                                 End If
                                 If r.CommandData(j) = 44 Then
-                                    WindowList.Item(GetNr(WOrder)).DoRefresh()
+                                    WindowList(GetNr(WOrder)).DoRefresh()
                                     WindowFlag(GetNr(WOrder)) = True
                                 End If
                                 If r.CommandData(j) = 39 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                 End If
                                 If r.CommandData(j) = 29 Then
-                                    WindowList.Item(GetNr(WUp)).DoRefresh()
+                                    WindowList(GetNr(WUp)).DoRefresh()
                                     WindowFlag(GetNr(WUp)) = True
                                 End If
                                 If r.CommandData(j) = 25 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                 End If
                                 If r.CommandData(j) = 30 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                 End If
                                 If r.CommandData(j) = 35 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                 End If
 
@@ -286,7 +286,7 @@ Public Class PlayScreenClass
                 ' Unlike clicks, edges are inclusive here, so a border pixel counts as inside the
                 ' window.
                 If (x >= WindowX(i)) And (x <= (WindowX(i) + WindowW(i))) And (y >= WindowY(i)) And (y <= (WindowY(i) + WindowH(i))) Then
-                    r = WindowList.Item(i).HandleMouseMove(x - WindowX(i), y - WindowY(i))
+                    r = WindowList(i).HandleMouseMove(x - WindowX(i), y - WindowY(i))
                     WindowFlag(i) = r.Flag
                     ' LastOverlayWindow holds the WindowID of the window that last drew an
                     ' overlay; zero or less means none is tracked. Moving into another window
@@ -306,7 +306,7 @@ Public Class PlayScreenClass
                                 ' An info strip refresh ends the move at once with a redraw; later
                                 ' commands and r.Flag are ignored.
                                 If r.CommandData(j) = 29 Then
-                                    WindowList.Item(GetNr(WUp)).DoRefresh()
+                                    WindowList(GetNr(WUp)).DoRefresh()
                                     WindowFlag(GetNr(WUp)) = True
                                     ret.flag = True
                                     Return ret
@@ -344,7 +344,7 @@ Public Class PlayScreenClass
             ' Every window gets each tick, whatever is under the mouse, but commands are read only
             ' from windows that ask for a redraw.
             For i = 0 To WindowCounter
-                r = WindowList.Item(i).handleTimer()
+                r = WindowList(i).handleTimer()
                 WindowFlag(i) = r.Flag
                 If r.Flag = True Then
                     If r.Counter > -1 Then
@@ -353,13 +353,13 @@ Public Class PlayScreenClass
                                 ' Only refreshes of the bottom panel (20) and the side panel (18)
                                 ' are acted on from a tick; other commands are ignored.
                                 If r.CommandData(j) = 20 Then
-                                    WindowList.Item(GetNr(WDown)).DoRefresh()
+                                    WindowList(GetNr(WDown)).DoRefresh()
                                     WindowFlag(GetNr(WDown)) = True
                                     ret.flag = True
                                 End If
 
                                 If r.CommandData(j) = 18 Then
-                                    WindowList.Item(GetNr(WLeft)).DoRefresh()
+                                    WindowList(GetNr(WLeft)).DoRefresh()
                                     WindowFlag(GetNr(WLeft)) = True
                                     ret.flag = True
                                 End If
@@ -390,7 +390,7 @@ Public Class PlayScreenClass
             ' the first. The loop bounds are read once, so a panel added by a command here does
             ' not receive this key.
             For i = WindowCounter To 0 Step -1
-                r = WindowList.Item(i).HandleKeyPress(nr)
+                r = WindowList(i).HandleKeyPress(nr)
                 ' A key only raises a window's redraw flag and never clears one set earlier.
                 If WindowFlag(i) = False Then WindowFlag(i) = r.Flag
                 If r.Counter > -1 Then
@@ -401,52 +401,52 @@ Public Class PlayScreenClass
                         End If
                         If r.CommandType(j) = 4 Then
                             If r.CommandData(j) = 18 Then  'prod
-                                WindowList.Item(GetNr(WLeft)).DoRefresh()
+                                WindowList(GetNr(WLeft)).DoRefresh()
                                 WindowFlag(GetNr(WLeft)) = True
                             End If
                             If r.CommandData(j) = 40 Then
-                                WindowList.Item(GetNr(WDown)).DoRefresh()
+                                WindowList(GetNr(WDown)).DoRefresh()
                                 WindowFlag(GetNr(WDown)) = True
                             End If
                             If r.CommandData(j) = 30 Then
-                                WindowList.Item(GetNr(WDown)).DoRefresh()
+                                WindowList(GetNr(WDown)).DoRefresh()
                                 WindowFlag(GetNr(WDown)) = True
                             End If
                             If r.CommandData(j) = 35 Then
-                                WindowList.Item(GetNr(WDown)).DoRefresh()
+                                WindowList(GetNr(WDown)).DoRefresh()
                                 WindowFlag(GetNr(WDown)) = True
                             End If
                             If r.CommandData(j) = 20 Then
-                                WindowList.Item(GetNr(WDown)).DoRefresh()
+                                WindowList(GetNr(WDown)).DoRefresh()
                                 WindowFlag(GetNr(WDown)) = True
                             End If
                             If r.CommandData(j) = 12 Then
-                                WindowList.Item(GetNr(WRight)).DoRefresh()
+                                WindowList(GetNr(WRight)).DoRefresh()
                                 WindowFlag(GetNr(WRight)) = True
                             End If
                             If r.CommandData(j) = 53 Then
-                                WindowList.Item(GetNr(WRight)).DoRefresh()
+                                WindowList(GetNr(WRight)).DoRefresh()
                                 WindowFlag(GetNr(WRight)) = True
                             End If
                             If r.CommandData(j) = 52 Then
-                                WindowList.Item(GetNr(WRight)).DoRefresh()
+                                WindowList(GetNr(WRight)).DoRefresh()
                                 WindowFlag(GetNr(WRight)) = True
                             End If
 
                             If r.CommandData(j) = 44 Then
-                                WindowList.Item(GetNr(WOrder)).DoRefresh()
+                                WindowList(GetNr(WOrder)).DoRefresh()
                                 WindowFlag(GetNr(WOrder)) = True
                             End If
                             If r.CommandData(j) = 39 Then
-                                WindowList.Item(GetNr(WDown)).DoRefresh()
+                                WindowList(GetNr(WDown)).DoRefresh()
                                 WindowFlag(GetNr(WDown)) = True
                             End If
                             If r.CommandData(j) = 29 Then
-                                WindowList.Item(GetNr(WUp)).DoRefresh()
+                                WindowList(GetNr(WUp)).DoRefresh()
                                 WindowFlag(GetNr(WUp)) = True
                             End If
                             If r.CommandData(j) = 25 Then
-                                WindowList.Item(GetNr(WDown)).DoRefresh()
+                                WindowList(GetNr(WDown)).DoRefresh()
                                 WindowFlag(GetNr(WDown)) = True
                             End If
 

@@ -1,9 +1,9 @@
 Module module1
     ''' <summary>
-    ''' Starts the application with Form4 as the main form.
+    ''' Starts the application with Form1 as the main form.
     ''' </summary>
     Public Sub Main()
-        Dim GameForm As New Form4
+        Dim GameForm As New Form1
         Application.Run(GameForm)
     End Sub
 End Module

@@ -1,0 +1,93 @@
+''' <summary>
+''' Screen 1: the intro (window code 54) until EditObj.ShownWelcome, then the main menu (code 55),
+''' each 1024x768 and centred. Windows ask for changes with commands: type 1 removes the window
+''' shown, type 2 adds the window of that code and type 3 switches screen.
+''' </summary>
+Public Class FirstScreenClass
+    Inherits ScreenClass
+
+    ''' <summary>
+    ''' ID of the one window shown; 0 when none.
+    ''' </summary>
+    Dim WMain As Integer
+
+    Public Sub New(ByRef tGame As GameClass, ByVal tFormRef As Form)
+        MyBase.New(tGame, -2, tFormRef)
+        ' A player who quits a game back to this screen goes straight to the menu.
+        If Game.EditObj.ShownWelcome Or Game.EditObj.ShowInitialMenu Then
+            AddWindowByCode(55)
+        Else
+            AddWindowByCode(54)
+        End If
+    End Sub
+
+    Private Sub AddWindowByCode(ByVal code As Integer)
+        Dim tWindow As WindowClass = Nothing
+        Select Case code
+            Case 54
+                tWindow = New WelcomeWindowClass(Game)
+            Case 55
+                tWindow = New InitialMenuWindowClass(Game)
+        End Select
+        If Not IsNothing(tWindow) Then
+            WMain = AddWindow(tWindow, (Game.ScreenWidth - 1024) / 2, (Game.ScreenHeight - 768) / 2, 1024, 768)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Carries out the commands of one window result; a screen switch ends the list.
+    ''' </summary>
+    Private Function DoCommands(ByVal r As WindowReturnClass) As ScreenReturnClass
+        Dim j As Integer
+        Dim tmp As New ScreenReturnClass
+        tmp.flag = r.Flag
+        For j = 0 To r.Counter
+            Select Case r.CommandType(j)
+                Case 1
+                    If WMain > 0 Then RemoveWindow(WMain)
+                    WMain = 0
+                    tmp.flag = True
+                Case 2
+                    AddWindowByCode(r.CommandData(j))
+                    tmp.flag = True
+                Case 3
+                    tmp.NewScreen = r.CommandData(j)
+                    Return tmp
+            End Select
+        Next
+        Return tmp
+    End Function
+
+    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
+        Dim i As Integer
+        If x > Game.ScreenWidth - 52 And x < Game.ScreenWidth - 28 AndAlso y < 25 Then
+            Game.FormRef.WindowState = FormWindowState.Minimized
+        End If
+        If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 AndAlso y < 25 Then
+            If MsgBox("Are you sure you want to quit?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                Call StopWave()
+                End
+            End If
+        End If
+        For i = 0 To WindowCounter
+            If x > WindowX(i) And x < WindowX(i) + WindowW(i) AndAlso y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
+                Dim tw As WindowReturnClass = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
+                WindowFlag(i) = tw.Flag
+                Return DoCommands(tw)
+            End If
+        Next
+        Return New ScreenReturnClass
+    End Function
+
+    Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
+        Dim i As Integer
+        For i = WindowCounter To 0 Step -1
+            Dim tw As WindowReturnClass = WindowList(i).HandleKeyPress(nr)
+            If WindowFlag(i) = False Then WindowFlag(i) = tw.Flag
+            If tw.Counter > -1 Then Return DoCommands(tw)
+        Next
+        Dim tmp As New ScreenReturnClass
+        tmp.flag = True
+        Return tmp
+    End Function
+End Class

@@ -1,0 +1,7 @@
+Public Class OrderWindowClass
+    Inherits WindowClass
+
+    Public Sub New(ByRef tGame As GameClass)
+        MyBase.New(tGame, tGame.ScreenWidth, 40, -1, -1, False, 0, False, "", True, Nothing, -1, -1)
+    End Sub
+End Class

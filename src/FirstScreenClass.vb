@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Screen 1: the intro (window code 54) until EditObj.ShownWelcome, then the main menu (code 55),
-''' each 1024x768 and centred. Windows ask for changes with commands: type 1 removes the window
-''' shown, type 2 adds the window of that code and type 3 switches screen.
+''' the random scenario window (50) or, after a scenario was loaded, its start window (56); each
+''' 1024x768 and centred. Windows ask for changes with commands: type 1 removes the window shown,
+''' type 2 adds the window of that code and type 3 switches screen.
 ''' </summary>
 Public Class FirstScreenClass
     Inherits ScreenClass
@@ -13,11 +14,13 @@ Public Class FirstScreenClass
 
     Public Sub New(ByRef tGame As GameClass, ByVal tFormRef As Form)
         MyBase.New(tGame, -2, tFormRef)
-        ' A player who quits a game back to this screen goes straight to the menu.
-        If Game.EditObj.ShownWelcome Or Game.EditObj.ShowInitialMenu Then
+        ' The quit and back buttons ask for the menu; any other return here follows a scenario load.
+        If Not Game.EditObj.ShownWelcome Then
+            AddWindowByCode(54)
+        ElseIf Game.EditObj.ShowInitialMenu Then
             AddWindowByCode(55)
         Else
-            AddWindowByCode(54)
+            AddWindowByCode(56)
         End If
     End Sub
 
@@ -28,6 +31,10 @@ Public Class FirstScreenClass
                 tWindow = New WelcomeWindowClass(Game)
             Case 55
                 tWindow = New InitialMenuWindowClass(Game)
+            Case 50
+                tWindow = New RandomScenarioWindowClass(Game)
+            Case 56
+                tWindow = New LoadedScenarioWindowClass(Game)
         End Select
         If Not IsNothing(tWindow) Then
             WMain = AddWindow(tWindow, (Game.ScreenWidth - 1024) / 2, (Game.ScreenHeight - 768) / 2, 1024, 768)

@@ -157,14 +157,7 @@ Public Class InitialMenuWindowClass
                                 MsgBox("Cannot comply. Width and Height must be between 10 and 200", , "Advanced Tactics")
                             Else
                                 game.FormRef.Cursor = Cursors.WaitCursor
-                                game.EditObj = New EditClass(game.AppPath & "editobj.txt")
-                                game.Data = New DataClass(TempX, TempY)
-                                game.Data.MasterFile = "generic.ptmaster"
-                                game.HandyFunctionsObj.LoadMasterFile(game.Data.MasterFile, False)
-                                game.Data.LoadGraphics()
-                                game.SelectX = 0
-                                game.SelectY = 0
-                                game.CustomBitmapObj.MakeMiniMap(game.EditObj.MiniMap, 200, 150, False, False, True, False)
+                                NewScenario(game, TempX, TempY, False)
                                 game.FormRef.Cursor = Cursors.Default
                                 Call StopWave()
                                 ReturnObj.AddCommand(3, 2)
@@ -172,120 +165,10 @@ Public Class InitialMenuWindowClass
                         Case opt1
                             tempstr = game.HandyFunctionsObj.LoadSomething("Scenario file (*.pt2)|*.pt2|Master File (*.ptmaster)|*.ptmaster|Hidden File (*.pthidden)|*.pthidden", "Pick a scenario to load...", (game.AppPath & "savedgames\"), False)
 
-                            If System.IO.File.Exists(tempstr) Then
-                                game.FormRef.Cursor = Cursors.WaitCursor
-                                game.EditObj = New EditClass(game.AppPath & "editobj.txt")
-                                game.SelectX = -1
-                                game.SelectY = -1
-                                game.HandyFunctionsObj.Unzip(tempstr)
-                                game.Data = DataClass.deserialize(tempstr)
-                                game.HandyFunctionsObj.ZipFile(tempstr)
-                                If Len(game.Data.MasterFile) > 0 And game.Data.Round = 0 Then game.HandyFunctionsObj.LoadMasterFile(game.Data.MasterFile, False)
-                                game.EditObj.TempValue = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
-                                game.EditObj.TempValue2 = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
-                                game.HandyFunctionsObj.SFCopyDataFrom()
-
-
-                                If game.Data.Round > 0 Then
-                                    game.Data.LoadGraphics()
-                                    game.CustomBitmapObj.MakeMiniMap(game.EditObj.MiniMap, 200, 150, False, False, True, False)
-                                    game.EditObj.StratMap = New Drawing.Bitmap(game.ScreenWidth, game.ScreenHeight - 265)
-                                    game.EditObj.StratMap.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
-                                    game.CustomBitmapObj.MakeMiniMap(game.EditObj.StratMap, game.ScreenWidth, game.ScreenHeight - 265, False, True, False, False)
-                                    Call StopWave()
-                                    game.FormRef.Cursor = Cursors.Default
-                                    If game.Data.InTurn = False Then
-                                        ReturnObj.AddCommand(3, 4)
-                                        game.EditObj.Phase = -1
-
-                                    Else
-                                        game.FormRef.Cursor = Cursors.Default
-                                        ReturnObj.AddCommand(3, 3)
-                                    End If
-                                Else
-                                    If Len(game.Data.LoadPass) > 0 Then
-                                        game.FormRef.Cursor = Cursors.Default
-                                        tempstr = InputBox("This File is protected by a load password. Please give it in order to load it.", "Advanced Tactics", "")
-                                        If LCase(tempstr) = LCase(game.Data.LoadPass) Then
-                                            MsgBox("You are cleared.", , "Advanced Tactics")
-                                        Else
-                                            MsgBox("Wrong Password. You cannot Load this file", , "Advanced Tactics")
-                                            game.Data = New DataClass(25, 25)
-
-                                            Call RemoveSubPart(TempText)
-                                            TempText = AddSubPart(New TextPartClass(game.Data.Name & " is loaded instead.", New Font("Times New Roman", 16, FontStyle.Regular, GraphicsUnit.Pixel), 400, 20, True, -1, "", False, False), 0, 41, 400, 19, 0)
-                                            ReturnObj.SetFlag(True)
-                                            Return ReturnObj
-                                        End If
-                                    End If
-
-                                    game.Data.LoadGraphics()
-                                    game.FormRef.Cursor = Cursors.Default
-                                    Call RemoveSubPart(TempText)
-                                    ReturnObj.AddCommand(3, 1)
-                                    ReturnObj.SetFlag(True)
-                                End If
-                            Else
-                                If Len(tempstr) > 1 Then
-                                    MsgBox("File could not be found or op. is cancelled.", , "Advanced Tactics")
-                                End If
-                            End If
+                            LoadSavedGameFile(tempstr, ReturnObj)
                         Case opt4
                             tempstr = game.HandyFunctionsObj.LoadSomething("Scenario file (*.pt2)|*.pt2|Master File (*.ptmaster)|*.ptmaster|Hidden File (*.pthidden)|*.pthidden", "Pick a scenario to load...", (game.AppPath & "scenarios\"), False)
-
-                            If System.IO.File.Exists(tempstr) Then
-                                game.FormRef.Cursor = Cursors.WaitCursor
-                                game.EditObj = New EditClass(game.AppPath & "editobj.txt")
-                                game.SelectX = -1
-                                game.SelectY = -1
-                                game.HandyFunctionsObj.Unzip(tempstr)
-                                game.Data = DataClass.deserialize(tempstr)
-                                game.HandyFunctionsObj.ZipFile(tempstr)
-                                If Len(game.Data.MasterFile) > 0 And game.Data.Round = 0 Then game.HandyFunctionsObj.LoadMasterFile(game.Data.MasterFile, False)
-                                game.HandyFunctionsObj.SFCopyDataFrom()
-                                game.EditObj.TempValue = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
-                                game.EditObj.TempValue2 = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
-
-                                If game.Data.Round > 0 Then
-                                    game.Data.LoadGraphics()
-                                    game.CustomBitmapObj.MakeMiniMap(game.EditObj.MiniMap, 200, 150, False, False, True, False)
-                                    Call StopWave()
-                                    game.FormRef.Cursor = Cursors.Default
-                                    If game.Data.InTurn = False Then
-                                        ReturnObj.AddCommand(3, 4)
-                                        game.EditObj.Phase = -1
-
-                                    Else
-                                        ReturnObj.AddCommand(3, 3)
-                                    End If
-                                Else
-                                    If Len(game.Data.LoadPass) > 0 Then
-                                        tempstr = InputBox("This File is protected by a load password. Please give it in order to load it.", "Advanced Tactics", "")
-                                        game.FormRef.Cursor = Cursors.Default
-                                        If LCase(tempstr) = LCase(game.Data.LoadPass) Then
-                                            MsgBox("You are cleared.", , "Advanced Tactics")
-                                        Else
-                                            MsgBox("Wrong Password. You cannot Load this file", , "Advanced Tactics")
-                                            game.Data = New DataClass(25, 25)
-
-                                            Call RemoveSubPart(TempText)
-                                            TempText = AddSubPart(New TextPartClass(game.Data.Name & " is loaded instead.", New Font("Times New Roman", 16, FontStyle.Regular, GraphicsUnit.Pixel), 400, 20, True, -1, "", False, False), 0, 41, 400, 19, 0)
-                                            ReturnObj.SetFlag(True)
-                                            Return ReturnObj
-                                        End If
-                                    End If
-
-                                    game.Data.LoadGraphics()
-                                    game.FormRef.Cursor = Cursors.Default
-                                    Call RemoveSubPart(TempText)
-                                    ReturnObj.AddCommand(3, 1)
-                                    ReturnObj.SetFlag(True)
-                                End If
-                            Else
-                                If Len(tempstr) > 1 Then
-                                    MsgBox("File could not be found or op. is cancelled.", , "Advanced Tactics")
-                                End If
-                            End If
+                            LoadScenarioFile(tempstr, ReturnObj)
                     End Select
                     Return ReturnObj
                 End If
@@ -300,5 +183,153 @@ Public Class InitialMenuWindowClass
         End If
 
     End Function
+
+    ''' <summary>
+    ''' Builds a new TempX x TempY map with the types of the generic master file, as Create Scenario
+    ''' and Random Scenario need; with randomLT every hex gets a landscape type drawn at random.
+    ''' </summary>
+    Shared Sub NewScenario(ByVal game As GameClass, ByVal TempX As Int32, ByVal TempY As Int32, ByVal randomLT As Boolean)
+        game.Data = New DataClass(TempX, TempY)
+        game.EditObj = New EditClass(game.AppPath & "editobj.txt")
+        game.Data.MasterFile = "generic.ptmaster"
+        game.HandyFunctionsObj.LoadMasterFile(game.Data.MasterFile, False)
+        If randomLT Then
+            For x As Int32 = 0 To game.Data.MapWidth
+                For y As Int32 = 0 To game.Data.MapHeight
+                    game.Data.HexObj(x, y).LandscapeType = DrawMod.RandyNumber.Next(0, game.Data.LandscapeTypeCounter + 1)
+                    game.Data.HexObj(x, y).SpriteNr = 0
+                Next
+            Next
+            game.HandyFunctionsObj.randomizeLT()
+        End If
+        game.Data.LoadGraphics()
+        game.SelectX = 0
+        game.SelectY = 0
+        game.CustomBitmapObj.MakeMiniMap(game.EditObj.MiniMap, 200, 150, False, False, True, False)
+    End Sub
+
+    ''' <summary>
+    ''' Loads a saved game picked in the file dialog and queues the screen to go on to.
+    ''' </summary>
+    Sub LoadSavedGameFile(ByVal tempstr As String, ByVal ReturnObj As WindowReturnClass)
+        If System.IO.File.Exists(tempstr) Then
+            game.FormRef.Cursor = Cursors.WaitCursor
+            game.EditObj = New EditClass(game.AppPath & "editobj.txt")
+            game.SelectX = -1
+            game.SelectY = -1
+            game.HandyFunctionsObj.Unzip(tempstr)
+            game.Data = DataClass.deserialize(tempstr)
+            game.HandyFunctionsObj.ZipFile(tempstr)
+            If Len(game.Data.MasterFile) > 0 And game.Data.Round = 0 Then game.HandyFunctionsObj.LoadMasterFile(game.Data.MasterFile, False)
+            game.EditObj.TempValue = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
+            game.EditObj.TempValue2 = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
+            game.HandyFunctionsObj.SFCopyDataFrom()
+
+
+            If game.Data.Round > 0 Then
+                game.Data.LoadGraphics()
+                game.CustomBitmapObj.MakeMiniMap(game.EditObj.MiniMap, 200, 150, False, False, True, False)
+                game.EditObj.StratMap = New Drawing.Bitmap(game.ScreenWidth, game.ScreenHeight - 265)
+                game.EditObj.StratMap.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+                game.CustomBitmapObj.MakeMiniMap(game.EditObj.StratMap, game.ScreenWidth, game.ScreenHeight - 265, False, True, False, False)
+                Call StopWave()
+                game.FormRef.Cursor = Cursors.Default
+                If game.Data.InTurn = False Then
+                    ReturnObj.AddCommand(3, 4)
+                    game.EditObj.Phase = -1
+
+                Else
+                    game.FormRef.Cursor = Cursors.Default
+                    ReturnObj.AddCommand(3, 3)
+                End If
+            Else
+                If Len(game.Data.LoadPass) > 0 Then
+                    game.FormRef.Cursor = Cursors.Default
+                    tempstr = InputBox("This File is protected by a load password. Please give it in order to load it.", "Advanced Tactics", "")
+                    If LCase(tempstr) = LCase(game.Data.LoadPass) Then
+                        MsgBox("You are cleared.", , "Advanced Tactics")
+                    Else
+                        MsgBox("Wrong Password. You cannot Load this file", , "Advanced Tactics")
+                        game.Data = New DataClass(25, 25)
+
+                        Call RemoveSubPart(TempText)
+                        TempText = AddSubPart(New TextPartClass(game.Data.Name & " is loaded instead.", New Font("Times New Roman", 16, FontStyle.Regular, GraphicsUnit.Pixel), 400, 20, True, -1, "", False, False), 0, 41, 400, 19, 0)
+                        ReturnObj.SetFlag(True)
+                        Exit Sub
+                    End If
+                End If
+
+                game.Data.LoadGraphics()
+                game.FormRef.Cursor = Cursors.Default
+                Call RemoveSubPart(TempText)
+                ReturnObj.AddCommand(3, 1)
+                ReturnObj.SetFlag(True)
+            End If
+        Else
+            If Len(tempstr) > 1 Then
+                MsgBox("File could not be found or op. is cancelled.", , "Advanced Tactics")
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Loads a scenario picked in the file dialog and queues the screen to go on to.
+    ''' </summary>
+    Sub LoadScenarioFile(ByVal tempstr As String, ByVal ReturnObj As WindowReturnClass)
+
+        If System.IO.File.Exists(tempstr) Then
+            game.FormRef.Cursor = Cursors.WaitCursor
+            game.EditObj = New EditClass(game.AppPath & "editobj.txt")
+            game.SelectX = -1
+            game.SelectY = -1
+            game.HandyFunctionsObj.Unzip(tempstr)
+            game.Data = DataClass.deserialize(tempstr)
+            game.HandyFunctionsObj.ZipFile(tempstr)
+            If Len(game.Data.MasterFile) > 0 And game.Data.Round = 0 Then game.HandyFunctionsObj.LoadMasterFile(game.Data.MasterFile, False)
+            game.HandyFunctionsObj.SFCopyDataFrom()
+            game.EditObj.TempValue = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
+            game.EditObj.TempValue2 = New Int32(game.Data.MapWidth, game.Data.MapHeight) {}
+
+            If game.Data.Round > 0 Then
+                game.Data.LoadGraphics()
+                game.CustomBitmapObj.MakeMiniMap(game.EditObj.MiniMap, 200, 150, False, False, True, False)
+                Call StopWave()
+                game.FormRef.Cursor = Cursors.Default
+                If game.Data.InTurn = False Then
+                    ReturnObj.AddCommand(3, 4)
+                    game.EditObj.Phase = -1
+
+                Else
+                    ReturnObj.AddCommand(3, 3)
+                End If
+            Else
+                If Len(game.Data.LoadPass) > 0 Then
+                    tempstr = InputBox("This File is protected by a load password. Please give it in order to load it.", "Advanced Tactics", "")
+                    game.FormRef.Cursor = Cursors.Default
+                    If LCase(tempstr) = LCase(game.Data.LoadPass) Then
+                        MsgBox("You are cleared.", , "Advanced Tactics")
+                    Else
+                        MsgBox("Wrong Password. You cannot Load this file", , "Advanced Tactics")
+                        game.Data = New DataClass(25, 25)
+
+                        Call RemoveSubPart(TempText)
+                        TempText = AddSubPart(New TextPartClass(game.Data.Name & " is loaded instead.", New Font("Times New Roman", 16, FontStyle.Regular, GraphicsUnit.Pixel), 400, 20, True, -1, "", False, False), 0, 41, 400, 19, 0)
+                        ReturnObj.SetFlag(True)
+                        Exit Sub
+                    End If
+                End If
+
+                game.Data.LoadGraphics()
+                game.FormRef.Cursor = Cursors.Default
+                Call RemoveSubPart(TempText)
+                ReturnObj.AddCommand(3, 1)
+                ReturnObj.SetFlag(True)
+            End If
+        Else
+            If Len(tempstr) > 1 Then
+                MsgBox("File could not be found or op. is cancelled.", , "Advanced Tactics")
+            End If
+        End If
+    End Sub
 
 End Class

@@ -1,14 +1,4 @@
 Public Class StartTests
-    Private Class ProbeScreen
-        Inherits FirstScreenClass
-        Public Sub New(ByVal tGame As GameClass)
-            MyBase.New(tGame, Nothing)
-        End Sub
-        Public Function Shown() As WindowClass
-            Return WindowList(WindowCounter)
-        End Function
-    End Class
-
     <Fact>
     Public Sub KeysStepFromIntroToMenu()
         Dim game As GameClass = NewGame()

@@ -22,3 +22,16 @@ Public Module TestGame
         Return path
     End Function
 End Module
+
+''' <summary>
+''' Screen 1 with the window it shows in view.
+''' </summary>
+Public Class ProbeScreen
+    Inherits FirstScreenClass
+    Public Sub New(ByVal tGame As GameClass)
+        MyBase.New(tGame, Nothing)
+    End Sub
+    Public Function Shown() As WindowClass
+        Return WindowList(WindowCounter)
+    End Function
+End Class

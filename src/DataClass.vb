@@ -2392,7 +2392,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
             Next j
         Next i
         'Remove Regime from other Regimes
-        For i As Integer = 0 To RegimeCounter - 1
+        For i As Integer = 0 To RegimeCounter
             RegimeObj(i).Removeregime(nr)
         Next i
         If RegimeCounter <> -1 Then
@@ -2747,11 +2747,11 @@ Imports System.Runtime.Serialization.Formatters.Binary
     Sub ChangeActionCardNr(ByVal Oldnr As Integer, ByVal Newnr As Integer)
 
         For i As Integer = 0 To Me.RegimeCounter
-            For j As Integer = 0 To Me.RegimeObj(i).ActionCardCounter
+            For j As Integer = Me.RegimeObj(i).ActionCardCounter To 0 Step -1
                 If Newnr > -1 Then 'don't remove.. just change
                     If Me.RegimeObj(i).ActionCard(j) = Oldnr Then Me.RegimeObj(i).ActionCard(j) = Newnr
                 Else
-                    Me.RegimeObj(i).RemoveActionCard(Oldnr)
+                    If Me.RegimeObj(i).ActionCard(j) = Oldnr Then Me.RegimeObj(i).RemoveActionCard(j)
                 End If
 
             Next j

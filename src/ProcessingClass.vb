@@ -1132,7 +1132,7 @@ Public Class ProcessingClass
 
                             multipurpsingle = avec.HandyFunctionsObj.GetPowerPtsAbsolute(unr, True, True)
                             If avec.Data.SFTypeObj(avec.Data.ItemTypeObj(ttar).IsSFType).Theater = 0 Then
-                                If avec.Data.SFTypeObj(tarmor).StaffPts < 1 Then
+                                If avec.Data.SFTypeObj(avec.Data.ItemTypeObj(ttar).IsSFType).StaffPts < 1 Then
                                     ' XP dilution for human players. The part of the new power
                                     ' that fits under the HQ's staff points, as a share of those
                                     ' points times RuleVar(36), capped at RuleVar(36), comes off
@@ -2411,7 +2411,7 @@ Public Class ProcessingClass
 
         ' Every SF loses the same fraction of its EP: the cost over the total, at most all of it.
         ' Example: EP 30 and 20 with cost 25 give 0.5, leaving 15 and 10.
-        ltot = epcost / w
+        If w > 0 Then ltot = epcost / w
 
         If ltot > 1 Then ltot = 1
 

@@ -9,36 +9,6 @@ Public Class EventScreenClass
         MyBase.New(tGame, tGame.BACKGROUND1, tFormRef)
         AddWindow(New EventMessageWindowClass(tGame), (Game.ScreenWidth - 1024) / 2, (Game.ScreenHeight - 768) / 2, 1024, 768)
     End Sub
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
-        Dim i As Integer
-        Dim j As Integer
-        Dim tmp As New ScreenReturnClass
-        If x > Game.ScreenWidth - 52 And x < Game.ScreenWidth - 28 AndAlso y < 25 Then
-            Game.FormRef.WindowState = FormWindowState.Minimized
-        End If
-        If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 AndAlso y < 25 Then
-            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                Game.Data = New DataClass(25, 25)
-                Game.EditObj = New EditClass(Game.AppPath & "editobj.txt")
-                Game.EditObj.ShowInitialMenu = True
-                tmp.NewScreen = 1
-                Return tmp
-            End If
-        End If
-        For i = 0 To WindowCounter
-            If x > WindowX(i) And x < WindowX(i) + WindowW(i) AndAlso y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
-                Dim tw As WindowReturnClass = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
-                WindowFlag(i) = tw.Flag
-                For j = 0 To tw.Counter
-                    If tw.CommandType(j) = 3 Then tmp.NewScreen = tw.CommandData(j)
-                Next
-                tmp.flag = tw.Flag
-                Return tmp
-            End If
-        Next
-        Return tmp
-    End Function
 End Class
 
 ''' <summary>

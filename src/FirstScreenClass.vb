@@ -44,10 +44,8 @@ Public Class FirstScreenClass
     ''' <summary>
     ''' Carries out the commands of one window result; a screen switch ends the list.
     ''' </summary>
-    Private Function DoCommands(ByVal r As WindowReturnClass) As ScreenReturnClass
+    Protected Overrides Function DoCommands(ByVal r As WindowReturnClass, ByVal tmp As ScreenReturnClass) As ScreenReturnClass
         Dim j As Integer
-        Dim tmp As New ScreenReturnClass
-        tmp.flag = r.Flag
         For j = 0 To r.Counter
             Select Case r.CommandType(j)
                 Case 1
@@ -65,36 +63,29 @@ Public Class FirstScreenClass
         Return tmp
     End Function
 
+    ''' <summary>
+    ''' No game runs yet, so the quit box ends the program.
+    ''' </summary>
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
-        Dim i As Integer
-        If x > Game.ScreenWidth - 52 And x < Game.ScreenWidth - 28 AndAlso y < 25 Then
-            Game.FormRef.WindowState = FormWindowState.Minimized
-        End If
         If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 AndAlso y < 25 Then
             If MsgBox("Are you sure you want to quit?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Call StopWave()
                 End
             End If
+            Return New ScreenReturnClass
         End If
-        For i = 0 To WindowCounter
-            If x > WindowX(i) And x < WindowX(i) + WindowW(i) AndAlso y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
-                Dim tw As WindowReturnClass = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
-                WindowFlag(i) = tw.Flag
-                Return DoCommands(tw)
-            End If
-        Next
-        Return New ScreenReturnClass
+        Return MyBase.HandleMouseClick(x, y, b)
     End Function
 
     Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
         Dim i As Integer
+        Dim tmp As New ScreenReturnClass
+        tmp.flag = True
         For i = WindowCounter To 0 Step -1
             Dim tw As WindowReturnClass = WindowList(i).HandleKeyPress(nr)
             If WindowFlag(i) = False Then WindowFlag(i) = tw.Flag
-            If tw.Counter > -1 Then Return DoCommands(tw)
+            If tw.Counter > -1 Then Return DoCommands(tw, tmp)
         Next
-        Dim tmp As New ScreenReturnClass
-        tmp.flag = True
         Return tmp
     End Function
 End Class

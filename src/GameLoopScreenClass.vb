@@ -17,10 +17,6 @@ Public Class GameLoopScreenClass
         MyBase.New(tGame, -2)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
-        Return New ScreenReturnClass
-    End Function
-
     Public Overrides Function HandleTimer() As ScreenReturnClass
         Dim tmp As New ScreenReturnClass
         If Done Then Return tmp

@@ -14,7 +14,7 @@ Public Class HistoryScreenClass
         AddWindow(New HistoryWindowClass(tGame, OwnBackground, offsetx, Game.ScreenHeight - 265), offsetx, Game.ScreenHeight - 265, 1024, 265)
     End Sub
 
-    Private Function DoCommands(ByVal r As WindowReturnClass, ByVal tmp As ScreenReturnClass) As ScreenReturnClass
+    Protected Overrides Function DoCommands(ByVal r As WindowReturnClass, ByVal tmp As ScreenReturnClass) As ScreenReturnClass
         Dim j As Integer
         For j = 0 To r.Counter
             If r.CommandType(j) = 3 Then
@@ -25,32 +25,6 @@ Public Class HistoryScreenClass
                 WindowList(GetNr(WMap)).DoRefresh()
                 WindowFlag(GetNr(WMap)) = True
                 tmp.flag = True
-            End If
-        Next
-        Return tmp
-    End Function
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
-        Dim i As Integer
-        Dim tmp As New ScreenReturnClass
-        If x > Game.ScreenWidth - 52 And x < Game.ScreenWidth - 28 AndAlso y < 25 Then
-            Game.FormRef.WindowState = FormWindowState.Minimized
-        End If
-        If x > Game.ScreenWidth - 28 And x < Game.ScreenWidth - 4 AndAlso y < 25 Then
-            If MsgBox("Are you sure you want to exit your current game?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                Game.Data = New DataClass(25, 25)
-                Game.EditObj = New EditClass(Game.AppPath & "editobj.txt")
-                Game.EditObj.ShowInitialMenu = True
-                tmp.NewScreen = 1
-                Return tmp
-            End If
-        End If
-        For i = 0 To WindowCounter
-            If x > WindowX(i) And x < WindowX(i) + WindowW(i) AndAlso y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
-                Dim tw As WindowReturnClass = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
-                WindowFlag(i) = tw.Flag
-                tmp.flag = tw.Flag
-                Return DoCommands(tw, tmp)
             End If
         Next
         Return tmp

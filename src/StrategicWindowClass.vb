@@ -34,10 +34,6 @@ Public Class StrategicWindowClass
         dostuff()
     End Sub
 
-    Sub AddText(ByVal s As String, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer)
-        AddSubPart(New TextPartClass(s, New Font("Times New Roman", 14, FontStyle.Regular, GraphicsUnit.Pixel), w, 18, False, -1, "", False, False), x, y, w, 18, 0)
-    End Sub
-
     Sub dostuff()
         Dim i As Integer
         Dim hq As Integer = game.EditObj.OrderUnit

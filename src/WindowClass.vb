@@ -135,6 +135,13 @@ Public Class WindowClass
     End Sub
 
     ''' <summary>
+    ''' A line of plain 14 px text, w wide, at (x, y).
+    ''' </summary>
+    Protected Sub AddText(ByVal s As String, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer)
+        AddSubPart(New TextPartClass(s, New Font("Times New Roman", 14, FontStyle.Regular, GraphicsUnit.Pixel), w, 18, False, -1, "", False, False), x, y, w, 18, 0)
+    End Sub
+
+    ''' <summary>
     ''' Registers part at (x, y) with the hit area w x h and returns its new ID. overlayFlag 1 makes
     ''' the part show PaintOverlay while the mouse is over it. The part is painted on the next
     ''' Paint.

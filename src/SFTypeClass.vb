@@ -12,7 +12,6 @@
 
     'graphics
     Public PicFileName As String
-    Public PicSpriteID As Integer 'loaded bitmap id, not saved
     Public SymbolFileName As String
     Public SymbolSpriteID As Integer 'loaded bitmap id, not saved
     ''' <summary>True draws the symbol in its own colours instead of tinting it with the regime colour.</summary>
@@ -314,7 +313,6 @@
 
         If hardcoded = 0 Then
             Name = "Default Troops"
-            PicFileName = "default/sftype/sfpic.png"
             SymbolFileName = "default/sftype/sfsymbol.png"
             SymbolOverrule = False
             SymbolGroup = 0
@@ -384,7 +382,6 @@
     ''' </summary>
     Public Sub Kill()
         Dim i As Integer
-        BitmapStore.RemoveBitmapNr(PicSpriteID)
         BitmapStore.RemoveBitmapNr(SymbolSpriteID)
         If ExtraCounter > -1 Then
             For i = 0 To ExtraCounter
@@ -398,7 +395,6 @@
     ''' </summary>
     Public Sub LoadSprites()
         Dim i As Integer
-        PicSpriteID = BitmapStore.AddFile(PicFileName, False)
         SymbolSpriteID = BitmapStore.AddFile(SymbolFileName, False)
         If ExtraCounter > -1 Then
             If ExtraSymbolSpriteID.GetUpperBound(0) < ExtraCounter Then ReDim Preserve ExtraSymbolSpriteID(ExtraCounter)

@@ -80,8 +80,7 @@ Public Class AirSupplyWindowClass
                         End If
                         d.SetFlag(True)
                     Case BackId
-                        game.EditObj.OrderType = 0
-                        game.EditObj.TempUnitList = New UnitList
+                        game.EditObj.ClearOrder()
                         d.AddCommand(1, 5)
                         d.AddCommand(2, 20)
                         d.AddCommand(4, 12)

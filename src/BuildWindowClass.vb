@@ -214,8 +214,7 @@ Public Class BuildWindowClass
                         ReturnObj.AddCommand(4, 44)
                         DoStuff()
                     Case CancelId
-                        game.EditObj.OrderType = 0
-                        game.EditObj.TempCoordList = New CoordList
+                        game.EditObj.ClearOrder()
                         ReturnObj.AddCommand(4, 12)
                         ReturnObj.AddCommand(4, 44)
                         DoStuff()

@@ -96,8 +96,7 @@ Public Class CombatResultWindowClass
                 Select Case SubPartID(a)
                     Case OkId
                         game.TempCombat = Nothing
-                        game.EditObj.OrderType = 0
-                        game.EditObj.TempCoordList = New CoordList
+                        game.EditObj.ClearOrder()
                         d.AddCommand(3, 3)
                         d.SetFlag(True)
                     Case Else

@@ -129,6 +129,20 @@ Public Class EditClass
         TempValue2 = New Integer(w, h) {}
     End Sub
 
+    ''' <summary>
+    ''' Ends the running order: no order type, target or target hex, and empty attacker and path
+    ''' lists, so the map loses the order's tints when it is repainted.
+    ''' </summary>
+    Public Sub ClearOrder()
+        OrderType = 0
+        OrderTarget = -1
+        TargetX = -1
+        TargetY = -1
+        TempUnitList = New UnitList
+        TempCoordList = New CoordList
+        ShowTransfer = False
+    End Sub
+
     Private Sub LoadPrefs()
         Dim line, key As String
         Dim b As Boolean

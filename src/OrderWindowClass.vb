@@ -205,13 +205,7 @@ Public Class OrderWindowClass
 
     ''' <summary>Ends the running order and clears what it left on the map.</summary>
     Private Sub EndOrder(ByVal r As WindowReturnClass)
-        game.EditObj.OrderType = 0
-        game.EditObj.OrderTarget = -1
-        game.EditObj.TargetX = -1
-        game.EditObj.TargetY = -1
-        game.EditObj.TempUnitList = New UnitList
-        game.EditObj.TempCoordList = New CoordList
-        game.EditObj.ShowTransfer = False
+        game.EditObj.ClearOrder()
         r.AddCommand(4, 12)
         r.AddCommand(4, 18)
         r.AddCommand(4, 20)

@@ -117,7 +117,11 @@ Public Class PlayExtraWindowClass
             End If
         Next
         If CardPick > -1 Then
-            If game.Data.ActionCardObj(game.Data.RegimeObj(reg).ActionCard(CardPick)).PPCost <= game.Data.RegimeObj(reg).ResPts Then
+            Dim card As ActionCardClass = game.Data.ActionCardObj(game.Data.RegimeObj(reg).ActionCard(CardPick))
+            ' PlayCard runs the card's event, so only a card that has one can be played.
+            If card.ExecuteEvent = -1 Then
+                AddSubPart(New TextButtonPartClass("Play Card", 150, "This card has no event", OwnBitmap, 580, 160, True, False), 580, 160, 150, 35, 1)
+            ElseIf card.PPCost <= game.Data.RegimeObj(reg).ResPts Then
                 PlayCardId = AddSubPart(New TextButtonPartClass("Play Card", 150, "", OwnBitmap, 580, 160, False, False), 580, 160, 150, 35, 1)
             Else
                 AddSubPart(New TextButtonPartClass("Play Card", 150, "Not enough political points", OwnBitmap, 580, 160, True, False), 580, 160, 150, 35, 1)

@@ -130,10 +130,7 @@ Public Class StrategicWindowClass
                         dostuff()
                         d.SetFlag(True)
                     Case BackId
-                        game.EditObj.OrderType = 0
-                        game.EditObj.OrderTarget = -1
-                        game.EditObj.TargetX = -1
-                        game.EditObj.TargetY = -1
+                        game.EditObj.ClearOrder()
                         d.AddCommand(1, 5)
                         d.AddCommand(2, 20)
                         d.AddCommand(4, 12)

@@ -148,8 +148,7 @@ Public Class TransferWindowClass
                         dostuff()
                         d.SetFlag(True)
                     Case BackId
-                        game.EditObj.OrderType = 0
-                        game.EditObj.OrderTarget = -1
+                        game.EditObj.ClearOrder()
                         d.AddCommand(1, 5)
                         d.AddCommand(2, 20)
                         d.AddCommand(4, 12)

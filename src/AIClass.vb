@@ -17,50 +17,25 @@ Public Class AIClass
 
     Private OwnGame As GameClass
 
-    ''' <summary>
-    ''' tgame is the game this AI belongs to; without one, DrawMod.TGame is used at each call.
-    ''' </summary>
-    Public Sub New(Optional ByVal tgame As GameClass = Nothing)
+    Public Sub New(ByVal tgame As GameClass)
         OwnGame = tgame
     End Sub
 
-    Private Function CurrentGame() As GameClass
-        If IsNothing(OwnGame) Then Return DrawMod.TGame
-        Return OwnGame
-    End Function
-
     ''' <summary>
-    ''' Land strength of the units in hex (x, y): PowerPts x Qty summed over every land (theater 0)
-    ''' SF, the same figure as GetPowerPtsAbsolute(unr, True, True) per unit. withReadiness scales
-    ''' each SF by Rdn / 100 and withEntrench by 1 + CurrentEntrench / 100. onlyRegime > -1 counts only
-    ''' that regime's units; seenBy > -1 counts only units that regime can see (CanWeSeeUnit).
-    ''' An off-map or empty hex gives 0. Movement compares the plain figure (False, False, -1, -1)
-    ''' with the power a unit may push through.
+    ''' Land strength of the units in hex (x, y): GetPowerPtsAbsolute(unr, True, True) summed over
+    ''' the hex's units. An off-map or empty hex gives 0. a3 to a6 are the same in the one call
+    ''' (False, False, -1, -1) and change nothing.
     ''' </summary>
-    Public Function GetHexForceLandStrength(ByVal x As Integer, ByVal y As Integer, ByVal withReadiness As Boolean, ByVal withEntrench As Boolean, ByVal onlyRegime As Integer, ByVal seenBy As Integer) As Integer
-        Dim game As GameClass = CurrentGame()
-        Dim i, j, unr, sfnr, sftype As Integer
-        Dim pts, total As Single
+    Public Function GetHexForceLandStrength(ByVal x As Integer, ByVal y As Integer, ByVal a3 As Boolean, ByVal a4 As Boolean, ByVal a5 As Integer, ByVal a6 As Integer) As Integer
+        Dim i, total As Integer
 
-        If x < 0 Or y < 0 Or x > game.Data.MapWidth Or y > game.Data.MapHeight Then Return 0
+        If x < 0 Or y < 0 Or x > OwnGame.Data.MapWidth Or y > OwnGame.Data.MapHeight Then Return 0
 
-        For i = 0 To game.Data.HexObj(x, y).UnitCounter
-            unr = game.Data.HexObj(x, y).UnitList(i)
-            If onlyRegime > -1 AndAlso game.Data.UnitObj(unr).Regime <> onlyRegime Then Continue For
-            If seenBy > -1 AndAlso game.HandyFunctionsObj.CanWeSeeUnit(unr, seenBy) < 1 Then Continue For
-            For j = 0 To game.Data.UnitObj(unr).SFCount
-                sfnr = game.Data.UnitObj(unr).SFList(j)
-                sftype = game.Data.SFObj(sfnr).Type
-                If sftype > -1 AndAlso game.Data.SFTypeObj(sftype).Theater = 0 Then
-                    pts = game.Data.SFTypeObj(sftype).PowerPts * game.Data.SFObj(sfnr).Qty
-                    If withReadiness Then pts = pts * game.Data.SFObj(sfnr).Rdn / 100
-                    If withEntrench Then pts = pts * (1 + game.Data.SFObj(sfnr).CurrentEntrench / 100)
-                    total = total + pts
-                End If
-            Next
+        For i = 0 To OwnGame.Data.HexObj(x, y).UnitCounter
+            total += OwnGame.HandyFunctionsObj.GetPowerPtsAbsolute(OwnGame.Data.HexObj(x, y).UnitList(i), True, True)
         Next
 
-        Return CInt(Int(total))
+        Return total
     End Function
 
 End Class

@@ -48,27 +48,16 @@
     End Sub
 
     ''' <summary>
-    ''' A new card, the same as New ActionCardClass(0).
+    ''' A new card titled "New Card", costing 0, with no event, no seeds and no picture.
     ''' </summary>
     Public Sub New()
-        Me.New(0)
-    End Sub
-
-    ''' <summary>
-    ''' Every card starts with no event, no seeds and no picture. 0 also gives it a title and a
-    ''' cost of 0.
-    ''' </summary>
-    Public Sub New(ByVal hardcoded As Integer)
-        Title = ""
+        Title = "New Card"
         Text = ""
+        PPCost = 0
         ExecuteEvent = -1
         TempVar0 = -1
         TempVar1 = -1
         EventPicNr = -1
         ColorScheme = 0
-        If hardcoded = 0 Then
-            Title = "New Card"
-            PPCost = 0
-        End If
     End Sub
 End Class

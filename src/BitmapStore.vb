@@ -33,17 +33,7 @@ Public Module BitmapStore
         If file Is Nothing OrElse file.Trim().Length = 0 Then Return ""
         Dim sep As Char = System.IO.Path.DirectorySeparatorChar
         Dim name As String = file.Replace("\"c, sep).Replace("/"c, sep)
-        If Not System.IO.Path.IsPathRooted(name) Then
-            Dim basePath As String
-            If TGame IsNot Nothing AndAlso Len(TGame.AppPath) > 0 Then
-                basePath = TGame.AppPath
-            Else
-                basePath = System.AppDomain.CurrentDomain.BaseDirectory
-            End If
-            basePath = basePath.Replace("\"c, sep).Replace("/"c, sep)
-            If Not basePath.EndsWith(sep) Then basePath &= sep
-            name = basePath & "graphics" & sep & name
-        End If
+        If Not System.IO.Path.IsPathRooted(name) Then name = TGame.AppPath & "graphics" & sep & name
         If System.IO.File.Exists(name) Then Return name
         Return FindIgnoringCase(name)
     End Function

@@ -27,7 +27,7 @@ Public Class DipWindowClass
         Dim rel As String
         NewBackGroundAndClearAll(1024, 200, -1)
         AddSubPart(New TextPartClass("Diplomacy", New Font("Arial Black", 19, FontStyle.Regular, GraphicsUnit.Pixel), 300, 27, False, -1, "", True, False), 10, 5, 300, 27, 0)
-        AddSubPart(New TextPartClass("At peace with " & Trim(Str(game.HandyFunctionsObj.NumberOfPeaces(game.Data.Turn))) & " regime(s).", New Font("Times New Roman", 14, FontStyle.Regular, GraphicsUnit.Pixel), 300, 18, False, -1, "", False, False), 10, 40, 300, 18, 0)
+        AddText("At peace with " & Trim(Str(game.HandyFunctionsObj.NumberOfPeaces(game.Data.Turn))) & " regime(s).", 10, 40, 300)
         BackId = AddSubPart(New TextButtonPartClass("Back", 100, "", OwnBitmap, 910, 10, False, False), 910, 10, 100, 35, 1)
 
         ListObj = New ListClass
@@ -41,9 +41,7 @@ Public Class DipWindowClass
         Next
         ListId = AddSubPart(New ListSubPartClass(ListObj, 7, 300, sel, game, False, "Regime / Relation", True, True, 0, True, 80, True, OwnBitmap, 330, 5), 330, 5, 300, 160, 0)
         WarId = AddSubPart(New TextButtonPartClass("Declare War", 120, "Declare war on the regime picked in the list", OwnBitmap, 650, 10, False, True), 650, 10, 120, 35, 1)
-        If Len(Message) > 0 Then
-            AddSubPart(New TextPartClass(Message, New Font("Times New Roman", 14, FontStyle.Regular, GraphicsUnit.Pixel), 350, 18, False, -1, "", False, False), 650, 55, 350, 18, 0)
-        End If
+        If Len(Message) > 0 Then AddText(Message, 650, 55, 350)
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass

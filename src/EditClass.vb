@@ -70,7 +70,8 @@ Public Class EditClass
     Public AirSupplyCarry, AirSupplyHq, AirSupplyPts As Integer
     Public TransferLostQty, TransferLostTransports, TransferLostType As Integer
     ''' <summary>
-    ''' List selections kept for the production panel when it is rebuilt; -1 when none.
+    ''' The production panel's picked slot (1) and item-list scroll (2), kept while the research
+    ''' screen is shown (CameFrom 25); -1 when none.
     ''' </summary>
     Public TempProdList1 As Integer = -1
     Public TempProdList2 As Integer = -1
@@ -140,7 +141,6 @@ Public Class EditClass
         TargetY = -1
         TempUnitList = New UnitList
         TempCoordList = New CoordList
-        ShowTransfer = False
     End Sub
 
     Private Sub LoadPrefs()

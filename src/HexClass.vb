@@ -213,8 +213,8 @@
     End Sub
 
     ''' <summary>
-    ''' Adds one entry for a new last regime to every per-regime array. The new regime has never seen
-    ''' the hex (LastLT/LastSpr/LastReg -1) and every tally is 0.
+    ''' Adds one entry, 0, for a new last regime to every per-regime array. DataClass.AddRegime then
+    ''' sets the new LastLT/LastSpr/LastReg to -1 (never seen).
     ''' </summary>
     Public Sub addnewregime()
         Dim n As Integer = UBound(ReconPts) + 1
@@ -229,9 +229,6 @@
         ReDim Preserve SupplyLost(n)
         ReDim Preserve PowerPointsKilled(n)
         ReDim Preserve PowerPointsLost(n)
-        LastLT(n) = -1
-        LastSpr(n) = -1
-        LastReg(n) = -1
     End Sub
 
     ''' <summary>

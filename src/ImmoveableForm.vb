@@ -5,23 +5,14 @@
 Public Class ImmoveableForm
     Inherits Form
 
-    Private MoveableValue As Boolean = True
-
-    Public Property Moveable As Boolean
-        Get
-            Return MoveableValue
-        End Get
-        Set(ByVal value As Boolean)
-            MoveableValue = value
-        End Set
-    End Property
+    Public Property Moveable As Boolean = True
 
     Protected Overrides Sub WndProc(ByRef m As Message)
         Const WM_SYSCOMMAND As Integer = &H112
         Const WM_NCLBUTTONDOWN As Integer = &HA1
         Const SC_MOVE As Long = &HF010
         Const HTCAPTION As Long = 2
-        If Not MoveableValue Then
+        If Not Moveable Then
             If m.Msg = WM_SYSCOMMAND AndAlso (m.WParam.ToInt64() And &HFFF0L) = SC_MOVE Then Exit Sub
             If m.Msg = WM_NCLBUTTONDOWN AndAlso m.WParam.ToInt64() = HTCAPTION Then Exit Sub
         End If

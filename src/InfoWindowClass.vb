@@ -5,9 +5,6 @@
 Public Class InfoWindowClass
     Inherits WindowClass
 
-    Dim TextId As Integer
-    Dim FeedBackId As Integer
-
     Public Sub New(ByRef tGame As GameClass)
         MyBase.New(tGame, tGame.ScreenWidth - 220, 20, -1, -1, False, 0, False, "", True, Nothing, -1, -1)
         DoRefresh()
@@ -19,8 +16,8 @@ Public Class InfoWindowClass
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, w, 20, 0, 0, 0, 160)
         g.Dispose()
-        TextId = AddSubPart(New TextPartClass(game.EditObj.CurrentDescript, New Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel), CInt(w / 2) - 5, 20, False, -1, "", False, False), 5, 0, CInt(w / 2) - 5, 20, 0)
-        FeedBackId = AddSubPart(New TextPartClass(game.EditObj.FeedBackString, New Font("Arial", 12, FontStyle.Bold, GraphicsUnit.Pixel), CInt(w / 2) - 5, 20, False, -1, "", True, False), CInt(w / 2), 0, CInt(w / 2) - 5, 20, 0)
+        AddSubPart(New TextPartClass(game.EditObj.CurrentDescript, New Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel), CInt(w / 2) - 5, 20, False, -1, "", False, False), 5, 0, CInt(w / 2) - 5, 20, 0)
+        AddSubPart(New TextPartClass(game.EditObj.FeedBackString, New Font("Arial", 12, FontStyle.Bold, GraphicsUnit.Pixel), CInt(w / 2) - 5, 20, False, -1, "", True, False), CInt(w / 2), 0, CInt(w / 2) - 5, 20, 0)
     End Sub
 
 End Class

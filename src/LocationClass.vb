@@ -56,10 +56,6 @@
             ProdPercent(i) = 0
             ProdPointRemainder(i) = 0
         Next
-        If hardcoded = 0 Then
-            Type = 0
-            People = 0
-        End If
     End Sub
 
     ''' <summary>Locations hold no bitmaps.</summary>

@@ -1,8 +1,8 @@
 ''' <summary>
 ''' Screen 2, the scenario editor: the map window over the whole width, ScreenHeight-265 high,
-''' and the editor panel over its lowest 100 pixels (in Round 0 the map keeps that strip, see
-''' MapWindowClass.HandleKeyPress and HandyFunctions.SetCornerXY). The panel is on top, so it is
-''' hit first and painted again whenever the map is.
+''' and the editor panel over its lowest 100 pixels (in Round 0 the map's scrolling counts its
+''' height 100 pixels less, see MapWindowClass.HandleKeyPress and HandyFunctions.SetCornerXY).
+''' The panel is on top, so it is hit first and painted again whenever the map is.
 ''' </summary>
 Public Class MainEditScreenClass
     Inherits ScreenClass
@@ -22,10 +22,9 @@ Public Class MainEditScreenClass
     ''' Carries out a window's commands: type 3 switches screen, type 4 refreshes the map (12), the
     ''' panel (18, 20, 44) or its hover line (29).
     ''' </summary>
-    Private Function DoCommands(ByVal r As WindowReturnClass) As ScreenReturnClass
+    Protected Overrides Function DoCommands(ByVal r As WindowReturnClass, ByVal tmp As ScreenReturnClass) As ScreenReturnClass
         Dim j As Integer
         Dim refreshpanel As Boolean
-        Dim tmp As New ScreenReturnClass
         tmp.flag = r.Flag
         For j = 0 To r.Counter
             If r.CommandType(j) = 3 Then
@@ -77,7 +76,7 @@ Public Class MainEditScreenClass
         If i = -1 Then Return New ScreenReturnClass
         Dim tw As WindowReturnClass = WindowList(i).HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
         WindowFlag(i) = tw.Flag
-        Return DoCommands(tw)
+        Return DoCommands(tw, New ScreenReturnClass)
     End Function
 
     Public Overrides Function HandleMouseMove(ByVal x As Integer, ByVal y As Integer) As ScreenReturnClass
@@ -93,7 +92,7 @@ Public Class MainEditScreenClass
         If tw.Flag Then WindowFlag(i) = True
         If tw.Overlay Then LastOverlayWindow = WindowID(i)
         If tw.Flag Or tw.Counter > -1 Then
-            tmp = DoCommands(tw)
+            DoCommands(tw, tmp)
             tmp.flag = True
         End If
         Return tmp
@@ -103,7 +102,7 @@ Public Class MainEditScreenClass
         Dim i As Integer = GetNr(WMap)
         Dim tw As WindowReturnClass = WindowList(i).HandleKeyPress(nr)
         If WindowFlag(i) = False Then WindowFlag(i) = tw.Flag
-        Return DoCommands(tw)
+        Return DoCommands(tw, New ScreenReturnClass)
     End Function
 
     ''' <summary>The map window scrolls on the timer when the mouse is at a screen edge.</summary>
@@ -111,6 +110,6 @@ Public Class MainEditScreenClass
         Dim i As Integer = GetNr(WMap)
         Dim tw As WindowReturnClass = WindowList(i).handleTimer()
         If WindowFlag(i) = False Then WindowFlag(i) = tw.Flag
-        Return DoCommands(tw)
+        Return DoCommands(tw, New ScreenReturnClass)
     End Function
 End Class

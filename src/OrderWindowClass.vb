@@ -15,7 +15,6 @@ Public Class OrderWindowClass
     Dim ButCount As Integer
     Dim ExecuteId As Integer
     Dim CancelId As Integer
-    Dim TitleId As Integer
     Dim NextX As Integer
 
     Public Sub New(ByRef tGame As GameClass)
@@ -33,15 +32,9 @@ Public Class OrderWindowClass
         NextX += 64
     End Sub
 
+    ''' <summary>True when the hex holds a unit the regime to move sees and is at war with, as the move prediction marks attack targets.</summary>
     Private Function Enemy(ByVal x As Integer, ByVal y As Integer) As Boolean
-        Dim i, e As Integer
-        For i = 0 To game.Data.HexObj(x, y).UnitCounter
-            e = game.Data.HexObj(x, y).UnitList(i)
-            If game.Data.UnitObj(e).Regime <> game.Data.Turn AndAlso game.HandyFunctionsObj.CanWeSeeUnit(e, game.Data.Turn) > 0 Then
-                If game.Data.RegimeObj(game.Data.Turn).RegimeRel(game.Data.UnitObj(e).Regime) = 0 Then Return True
-            End If
-        Next
-        Return False
+        Return game.HandyFunctionsObj.VisibleEnemyUnitsInHex(x, y, game.Data.Turn, False, False, True)
     End Function
 
     ''' <summary>True when unit u may make attack order ot on hex c, which holds an enemy.</summary>
@@ -142,7 +135,6 @@ Public Class OrderWindowClass
         ButCount = -1
         ExecuteId = 0
         CancelId = 0
-        TitleId = 0
         NextX = 5
         If game.Data.Round = 0 Then Exit Sub
 
@@ -196,7 +188,7 @@ Public Class OrderWindowClass
             Case 20 : s = "Unload: click the hex to land in"
             Case Else : Exit Sub
         End Select
-        TitleId = AddSubPart(New TextPartClass(s, New Font("Arial", 14, FontStyle.Bold, GraphicsUnit.Pixel), 400, 35, False, -1, "", True, False), 5, 3, 400, 35, 0)
+        AddSubPart(New TextPartClass(s, New Font("Arial", 14, FontStyle.Bold, GraphicsUnit.Pixel), 400, 35, False, -1, "", True, False), 5, 3, 400, 35, 0)
         If ot <> 1 Then
             ExecuteId = AddSubPart(New TextButtonPartClass("Execute", 100, "Carry out the order", OwnBitmap, 410, 3, Not CanExecute()), 410, 3, 100, 35, 1)
         End If
@@ -237,15 +229,11 @@ Public Class OrderWindowClass
             Exit Sub
         End If
 
+        game.EditObj.ClearOrder()
         game.EditObj.OrderType = ot
         game.EditObj.OrderUnit = u
-        game.EditObj.OrderTarget = -1
         game.EditObj.OrderX = X
         game.EditObj.OrderY = Y
-        game.EditObj.TargetX = -1
-        game.EditObj.TargetY = -1
-        game.EditObj.TempUnitList = New UnitList
-        game.EditObj.TempCoordList = New CoordList
         Select Case ot
             Case 1
                 game.HandyFunctionsObj.MakeMovePrediction(u, X, Y, True, False, False, False, False, 0, True, True)

@@ -7,11 +7,8 @@ Public Class PlayMainWindowClass
     Inherits WindowClass
 
     Dim MiniMapId As Integer
-    Dim HexTextId As Integer
-    Dim HexText2Id As Integer
     Dim UnitListId As Integer
     Dim UnitListObj As ListClass
-    Dim InfoListId As Integer
     Dim SFButtonId As Integer
     Dim ResearchId As Integer
 
@@ -32,11 +29,7 @@ Public Class PlayMainWindowClass
         Dim InfoListObj As ListClass
 
         NewBackGroundAndClearAll(220, game.ScreenHeight - 245, -1)
-        MiniMapId = 0
-        HexTextId = 0
-        HexText2Id = 0
         UnitListId = 0
-        InfoListId = 0
         SFButtonId = 0
         ResearchId = 0
 
@@ -47,14 +40,14 @@ Public Class PlayMainWindowClass
 
         If x > -1 And y > -1 And x <= game.Data.MapWidth And y <= game.Data.MapHeight Then
             s = game.HandyFunctionsObj.GetHexName(x, y) & " (" & Trim(Str(x)) & "," & Trim(Str(y)) & ")"
-            HexTextId = AddSubPart(New TextPartClass(s, New Font("Arial", 13, FontStyle.Bold, GraphicsUnit.Pixel), 200, 20, False, -1, "", True, False), 10, 165, 200, 20, 0)
+            AddSubPart(New TextPartClass(s, New Font("Arial", 13, FontStyle.Bold, GraphicsUnit.Pixel), 200, 20, False, -1, "", True, False), 10, 165, 200, 20, 0)
             If game.Data.HexObj(x, y).Regime = -1 Then
                 s = "Unoccupied"
             Else
                 s = game.Data.RegimeObj(game.Data.HexObj(x, y).Regime).Name
             End If
             s = s & ", " & game.Data.LandscapeTypeObj(game.Data.HexObj(x, y).LandscapeType).Name
-            HexText2Id = AddSubPart(New TextPartClass(s, New Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel), 200, 18, False, -1, "", False, False), 10, 185, 200, 18, 0)
+            AddSubPart(New TextPartClass(s, New Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel), 200, 18, False, -1, "", False, False), 10, 185, 200, 18, 0)
 
             UnitListObj = New ListClass
             sel = -1
@@ -88,7 +81,7 @@ Public Class PlayMainWindowClass
                 InfoListObj.add("Power points", -1, Trim(Str(game.HandyFunctionsObj.GetPowerPtsAbsolute(unr, False, True))))
                 InfoListObj.add("Engineering", -1, Trim(Str(game.HandyFunctionsObj.GetUnitEP(unr))))
                 InfoListObj.add("Supply", -1, Trim(Str(game.HandyFunctionsObj.UnitSupplyStore(unr))))
-                InfoListId = AddSubPart(New ListSubPartClass(InfoListObj, 9, 200, -1, game, False, UCase(game.Data.UnitObj(unr).Name), True, False, 0, True, 80, True, OwnBitmap, 10, 380), 10, 380, 200, 192, 0)
+                AddSubPart(New ListSubPartClass(InfoListObj, 9, 200, -1, game, False, UCase(game.Data.UnitObj(unr).Name), True, False, 0, True, 80, True, OwnBitmap, 10, 380), 10, 380, 200, 192, 0)
                 If game.Data.Round > 0 And game.Data.UnitObj(unr).Regime = game.Data.Turn Then
                     SFButtonId = AddSubPart(New TextButtonPartClass("Sub-formations", 200, "Show the unit's sub-formations", OwnBitmap, 10, 580), 10, 580, 200, 35, 1)
                 End If
@@ -108,12 +101,7 @@ Public Class PlayMainWindowClass
                 Select Case SubPartID(i)
                     Case MiniMapId
                         If SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i), b) > -1 Then
-                            nr = game.HandyFunctionsObj.ClickOnHexGivesUnit(game.SelectX, game.SelectY, True, b)
-                            If nr <> game.EditObj.UnitSelected Then game.EditObj.SFSelected = -1
-                            game.EditObj.UnitSelected = nr
-                            ReturnObj.AddCommand(4, 12)
-                            ReturnObj.AddCommand(4, 20)
-                            ReturnObj.AddCommand(4, 44)
+                            SelectUnit(game.HandyFunctionsObj.ClickOnHexGivesUnit(game.SelectX, game.SelectY, True, b), ReturnObj)
                         End If
                         DoStuff()
                         ReturnObj.SetFlag(True)
@@ -121,12 +109,8 @@ Public Class PlayMainWindowClass
                     Case UnitListId
                         nr = SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i), b)
                         If nr > -1 Then
-                            If nr <> game.EditObj.UnitSelected Then game.EditObj.SFSelected = -1
-                            game.EditObj.UnitSelected = nr
+                            SelectUnit(nr, ReturnObj)
                             DoStuff()
-                            ReturnObj.AddCommand(4, 12)
-                            ReturnObj.AddCommand(4, 20)
-                            ReturnObj.AddCommand(4, 44)
                         Else
                             SubPartFlag(i) = True
                         End If
@@ -144,5 +128,14 @@ Public Class PlayMainWindowClass
         Next
         Return ReturnObj
     End Function
+
+    ''' <summary>Makes nr the selected unit (a new unit drops the SF selection) and asks for the map, bottom panel and order bar again.</summary>
+    Private Sub SelectUnit(ByVal nr As Integer, ByVal r As WindowReturnClass)
+        If nr <> game.EditObj.UnitSelected Then game.EditObj.SFSelected = -1
+        game.EditObj.UnitSelected = nr
+        r.AddCommand(4, 12)
+        r.AddCommand(4, 20)
+        r.AddCommand(4, 44)
+    End Sub
 
 End Class

@@ -54,9 +54,7 @@ Public Class PlayResearchWindowClass
 
         If ResSelected > -1 Then
             AddSubPart(New TextPartClass(game.Data.ResearchObj(ResSelected).Name, New Font("Arial Black", 16, FontStyle.Regular, GraphicsUnit.Pixel), 440, 22, False, -1, "", True, False), 540, 90, 440, 22, 0)
-            If Len(game.Data.ResearchObj(ResSelected).Text) > 0 Then
-                AddSubPart(New TextPartClass(game.Data.ResearchObj(ResSelected).Text, New Font("Times New Roman", 14, FontStyle.Regular, GraphicsUnit.Pixel), 440, 18, False, -1, "", False, False), 540, 120, 440, 18, 0)
-            End If
+            If Len(game.Data.ResearchObj(ResSelected).Text) > 0 Then AddText(game.Data.ResearchObj(ResSelected).Text, 540, 120, 440)
             BuyId = AddSubPart(New TextButtonPartClass("Research", 120, "Buy this field with research points", OwnBitmap, 540, 150, False, False), 540, 150, 120, 35, 1)
         End If
         If Len(Message) > 0 Then

@@ -51,7 +51,6 @@
     Public ActionCard(0) As Integer 'card numbers in hand
     Public ActionCardHistoryCounter As Integer
     Public ActionCardHistory(0) As Integer 'card numbers played/recorded
-    Public ActionCardHistoryRound(0) As Integer 'round of each ActionCardHistory entry
 
     Public MessCounter As Integer
     Public MessString(0) As String
@@ -87,7 +86,7 @@
     ''' and mapw/maph the last map column/row. hardcoded 0 sets the defaults: name, colours from a
     ''' palette by nr, people 0, morale 100 and the default HQ and icon sprites.
     ''' </summary>
-    Public Sub New(ByVal hardcoded As Integer, Optional ByVal nr As Integer = 0, Optional ByVal rescounter As Integer = -1, Optional ByVal mapw As Integer = 0, Optional ByVal maph As Integer = 0)
+    Public Sub New(ByVal hardcoded As Integer, ByVal nr As Integer, ByVal rescounter As Integer, ByVal mapw As Integer, ByVal maph As Integer)
         Dim x, y As Integer
         ReDim RegimeRel(nr)
         ResFieldCounter = rescounter
@@ -181,7 +180,6 @@
         info.AddValue("ActionCard", ActionCard)
         info.AddValue("ActionCardHistoryCounter", ActionCardHistoryCounter)
         info.AddValue("ActionCardHistory", ActionCardHistory)
-        info.AddValue("ActionCardHistoryRound", ActionCardHistoryRound)
         info.AddValue("MessCounter", MessCounter)
         info.AddValue("MessString", MessString)
         info.AddValue("MessFrontPic", MessFrontPic)
@@ -242,7 +240,6 @@
         ActionCard = CType(info.GetValue("ActionCard", GetType(Integer())), Integer())
         ActionCardHistoryCounter = info.GetInt32("ActionCardHistoryCounter")
         ActionCardHistory = CType(info.GetValue("ActionCardHistory", GetType(Integer())), Integer())
-        ActionCardHistoryRound = CType(info.GetValue("ActionCardHistoryRound", GetType(Integer())), Integer())
         MessCounter = info.GetInt32("MessCounter")
         MessString = CType(info.GetValue("MessString", GetType(String())), String())
         MessFrontPic = CType(info.GetValue("MessFrontPic", GetType(Integer())), Integer())
@@ -408,14 +405,12 @@
     End Sub
 
     ''' <summary>
-    ''' Records card number cardnr in the card history, with the round it happened in.
+    ''' Records card number cardnr in the card history. The round is not kept; nothing reads it.
     ''' </summary>
     Public Sub AddActionCardHistory(ByVal cardnr As Integer, ByVal round As Integer)
         ActionCardHistoryCounter = ActionCardHistoryCounter + 1
         ReDim Preserve ActionCardHistory(ActionCardHistoryCounter)
-        ReDim Preserve ActionCardHistoryRound(ActionCardHistoryCounter)
         ActionCardHistory(ActionCardHistoryCounter) = cardnr
-        ActionCardHistoryRound(ActionCardHistoryCounter) = round
     End Sub
 
     ''' <summary>
@@ -426,7 +421,6 @@
         If nr < 0 Or nr > ActionCardHistoryCounter Then Exit Sub
         For i = nr To ActionCardHistoryCounter - 1
             ActionCardHistory(i) = ActionCardHistory(i + 1)
-            ActionCardHistoryRound(i) = ActionCardHistoryRound(i + 1)
         Next
         ActionCardHistoryCounter = ActionCardHistoryCounter - 1
     End Sub

@@ -277,14 +277,6 @@
     End Sub
 
     ''' <summary>
-    ''' Sizes CombatModAtt/CombatModDef to the landscape types of the game in DrawMod.TGame (one
-    ''' slot when there is none yet). DataClass.AddSFType uses the two-argument form instead.
-    ''' </summary>
-    Public Sub New(ByVal hardcoded As Integer)
-        Me.New(hardcoded, CurrentLandscapeTypeCounter())
-    End Sub
-
-    ''' <summary>
     ''' 0 builds a plain land troop type that can be produced, move and fight; any other value
     ''' leaves the rule fields at 0. landscapetypecounter is the highest landscape type number:
     ''' CombatModAtt and CombatModDef get that many + 1 slots, all 1 (no terrain modifier).
@@ -370,13 +362,6 @@
         End If
     End Sub
 
-    Private Shared Function CurrentLandscapeTypeCounter() As Integer
-        If DrawMod.TGame IsNot Nothing AndAlso DrawMod.TGame.Data IsNot Nothing Then
-            Return DrawMod.TGame.Data.LandscapeTypeCounter
-        End If
-        Return 0
-    End Function
-
     ''' <summary>
     ''' Releases the bitmaps named by the sprite IDs, so it expects LoadSprites to have run.
     ''' </summary>
@@ -391,7 +376,7 @@
     End Sub
 
     ''' <summary>
-    ''' Loads the picture, the counter symbol and every extra symbol, taking new IDs on each call.
+    ''' Loads the counter symbol and every extra symbol, taking new IDs on each call.
     ''' </summary>
     Public Sub LoadSprites()
         Dim i As Integer

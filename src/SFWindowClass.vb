@@ -23,7 +23,7 @@ Public Class SFWindowClass
         dostuff()
     End Sub
 
-    Sub AddText(ByVal s As String, ByVal x As Integer, ByVal y As Integer)
+    Overloads Sub AddText(ByVal s As String, ByVal x As Integer, ByVal y As Integer)
         AddSubPart(New TextPartClass(s, New Font("Times New Roman", 16, FontStyle.Regular, GraphicsUnit.Pixel), 440, 20, False, -1, "", False, False), x, y, 440, 20, 0)
     End Sub
 

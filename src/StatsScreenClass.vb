@@ -25,7 +25,7 @@ Public Class StatsWindowClass
         MyBase.New(tGame, 1024, 768, -1, -1, False, 0, False, "", True, Nothing, -1, -1)
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         Dim l As New ListClass
-        Dim reg, r, i, kills, losses, prod As Integer
+        Dim reg, r, i, prod As Integer
         Dim t As String
         DrawMod.DrawBlock(g, 62, 40, 900, 690, 0, 0, 0, 170)
 
@@ -37,19 +37,14 @@ Public Class StatsWindowClass
             With game.Data.RegimeObj(reg)
                 l.add(UCase(.Name) & "   VP " & Trim(Str(game.HandyFunctionsObj.GetRegimeVP(reg))), reg)
                 For r = 1 To game.Data.Round
-                    kills = 0
-                    losses = 0
+                    ' EventRelated's CheckRegimeProduction sums SProd over the SF types, not the item types.
                     prod = 0
-                    For i = 0 To game.Data.SFTypeCounter
-                        kills += .SKills(i, r)
-                        losses += .SLoss(i, r)
-                    Next
                     For i = 0 To game.Data.ItemTypeCounter
                         prod += .SProd(i, r)
                     Next
                     t = "  " & Trim(Str(r))
-                    t &= Space(10 - Len(t)) & Trim(Str(kills))
-                    t &= Space(20 - Len(t)) & Trim(Str(losses))
+                    t &= Space(10 - Len(t)) & Trim(Str(game.EventRelatedObj.CheckRegimeKills(reg, -1, r, 0)))
+                    t &= Space(20 - Len(t)) & Trim(Str(game.EventRelatedObj.CheckRegimeLosses(reg, -1, r, 0)))
                     t &= Space(30 - Len(t)) & Trim(Str(prod))
                     For i = 0 To 2
                         t &= Space(40 + i * 10 - Len(t)) & Trim(Str(.ExtraStat(i, r)))

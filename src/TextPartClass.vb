@@ -7,8 +7,6 @@ Public Class TextPartClass
 
     Private Text As String
     Private OwnFont As Font
-    Private PartWidth As Integer
-    Private PartHeight As Integer
     Private Centered As Boolean
     Private Outlined As Boolean
 
@@ -21,8 +19,6 @@ Public Class TextPartClass
         If Text Is Nothing Then Text = ""
         OwnFont = tfont
         If OwnFont Is Nothing Then OwnFont = New Font("Times New Roman", 13, FontStyle.Regular, GraphicsUnit.Pixel)
-        PartWidth = w
-        PartHeight = h
         Centered = tcentered
         Outlined = toutlined
         Descript = tDescript
@@ -36,9 +32,9 @@ Public Class TextPartClass
             g.TextContrast = 1
             Dim size As SizeF = g.MeasureString(Text, OwnFont)
             Dim x As Single = 0
-            If Centered Then x = (PartWidth - size.Width) / 2
+            If Centered Then x = (OwnBitmap.Width - size.Width) / 2
             If x < 0 Then x = 0
-            Dim y As Single = (PartHeight - size.Height) / 2
+            Dim y As Single = (OwnBitmap.Height - size.Height) / 2
             If Outlined Then
                 DrawMod.DrawTextOutline(g, Text, OwnFont, x + 1, y)
             Else

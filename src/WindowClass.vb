@@ -52,7 +52,7 @@ Public Class WindowClass
     ''' above 0 is drawn over it, stretched to w x h when bgScaled. a7 to a10 are the same in every
     ''' call (0, False, "", True) and change nothing.
     ''' </summary>
-    Public Sub New(ByRef tGame As GameClass, ByVal w As Integer, ByVal h As Integer, ByVal bgStyle As Integer, ByVal bgSprite As Integer, ByVal bgScaled As Boolean, ByVal a7 As Integer, ByVal a8 As Boolean, ByVal a9 As String, ByVal a10 As Boolean, Optional ByVal screenbitmap As Bitmap = Nothing, Optional ByVal sx As Integer = -1, Optional ByVal sy As Integer = -1)
+    Public Sub New(ByRef tGame As GameClass, ByVal w As Integer, ByVal h As Integer, ByVal bgStyle As Integer, ByVal bgSprite As Integer, ByVal bgScaled As Boolean, ByVal a7 As Integer, ByVal a8 As Boolean, ByVal a9 As String, ByVal a10 As Boolean, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         game = tGame
         BackStyle = bgStyle
         BackSprite = bgSprite
@@ -60,7 +60,6 @@ Public Class WindowClass
         BackSource = screenbitmap
         BackSourceX = sx
         BackSourceY = sy
-        SubPartCounter = -1
         MakeBackground(w, h)
     End Sub
 

@@ -8,8 +8,6 @@ Public Class CombatScreenClass
     Public Sub New(ByRef tGame As GameClass)
         MyBase.New(tGame, tGame.BACKGROUND1)
         Game.TempCombat.DoBattle()
-        ' WriteToFileLog at the end of EndBattle fails when the logs folder is missing.
-        System.IO.Directory.CreateDirectory(Game.AppPath & "logs")
         Game.TempCombat.EndBattle()
         AddWindow(New CombatResultWindowClass(tGame), (Game.ScreenWidth - 1024) / 2, (Game.ScreenHeight - 768) / 2, 1024, 768)
     End Sub

@@ -289,6 +289,12 @@ Public Class OrderWindowClass
                     End If
                     game.EditObj.TempUnitList.add(game.EditObj.OrderTarget, 1)
                 End If
+                ' The marines land in the enemy hex before the battle; a loss retreats them off-map.
+                If ot = 21 Then
+                    For i As Integer = 0 To game.EditObj.TempUnitList.counter
+                        game.ProcessingObj.unLoadUnit(game.EditObj.TempUnitList.unr(i), ou, target.x, target.y)
+                    Next
+                End If
                 game.EditObj.TargetX = target.x
                 game.EditObj.TargetY = target.y
                 game.TempCombat = New CombatClass(game)

@@ -143,6 +143,8 @@ Public Class PlayExtraWindowClass
                     Case EndTurnId
                         BigMapOn = False
                         game.EditObj.ProdFlap = False
+                        game.EditObj.LayerSupplyOn = False
+                        game.EditObj.LayerSupplyHQ = -1
                         game.EditObj.OrderType = 0
                         game.EditObj.Phase = 0
                         ReturnObj.AddCommand(3, 4)

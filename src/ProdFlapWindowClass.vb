@@ -63,6 +63,8 @@ Public Class ProdFlapWindowClass
                     game.EditObj.OrderLoc = value
                     game.SelectX = game.Data.LocObj(value).X
                     game.SelectY = game.Data.LocObj(value).Y
+                    game.EditObj.UnitSelected = game.HandyFunctionsObj.ClickOnHexGivesUnit(game.SelectX, game.SelectY, True, 1)
+                    game.EditObj.SFSelected = -1
                     DoStuff()
                     ReturnObj.AddCommand(1, 5)
                     ReturnObj.AddCommand(2, 25)

@@ -64,11 +64,13 @@ Public Class PanelTests
     <Fact>
     Public Sub LauncherEndsTurnAndSavesAGameThatLoadsBack()
         Dim game As GameClass = Scenario()
+        game.EditObj.LayerSupplyOn = True
         Dim w As New PlayExtraWindowClass(game, Bottom(game), 128, 824)
 
         Dim r As WindowReturnClass = w.HandleMouseClick(60, 45, 1)
         Assert.Equal(3, r.CommandType(0))
         Assert.Equal(4, r.CommandData(0))
+        Assert.False(game.EditObj.LayerSupplyOn)
 
         ' The step after the save dialog, with a name typed without extension.
         Dim file As String = System.IO.Path.Combine(TempFolder(), "mysave")
@@ -78,6 +80,20 @@ Public Class PanelTests
         Assert.Equal(1, loaded.Round)
         Assert.True(loaded.InTurn)
         Assert.Equal("Town", loaded.LocObj(0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub OverviewPickSelectsTheLocationHexAndItsUnit()
+        Dim game As GameClass = Scenario()
+        Dim other As Integer = game.Data.AddUnit(4, 4)
+        game.Data.UnitObj(other).Regime = 0
+        game.EditObj.UnitSelected = other
+        Dim w As New ProdFlapWindowClass(game, 200)
+        Dim r As WindowReturnClass = w.HandleMouseClick(100, 64, 1)
+        Assert.Equal(25, r.CommandData(1))
+        Assert.Equal(0, game.EditObj.OrderLoc)
+        Assert.Equal(2, game.SelectX)
+        Assert.Equal(0, game.EditObj.UnitSelected)
     End Sub
 
     <Fact>

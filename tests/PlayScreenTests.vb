@@ -164,6 +164,33 @@ Public Class PlayScreenTests
     End Sub
 
     <Fact>
+    Public Sub AmphibiousAttackLandsThePassengersAndTheResultStays()
+        Dim game As GameClass = PlayGame()
+        game.Data.HexObj(4, 4).LandscapeType = 1
+        Dim marines As Integer = AddUnit(game, 4, 5, 0)
+        game.HandyFunctionsObj.AddTroops(marines, 0, 0, 40, 0, 100, 100, 100)
+        game.ProcessingObj.LoadUnit(marines, 0)
+        Dim m As UnitClass = game.Data.UnitObj(marines)
+        Dim bar As New OrderWindowClass(game)
+        Dim map As New MapWindowClass(game, 265, 220)
+        ClickButton(bar, 7)
+        Assert.Equal(21, game.EditObj.OrderType)
+        ClickHex(map, 5, 4)
+        bar.DoRefresh()
+        Assert.True(Has(bar.HandleMouseClick(460, 20, 1), 3, 5))
+        Dim screen As New CombatScreenClass(game)
+        Assert.Equal(-1, game.Data.UnitObj(0).PassengerCounter)
+        ' Units are renumbered as the dead are removed.
+        If game.TempCombat.BattleEnded = 1 Then
+            Assert.Equal(5, m.X)
+            Assert.Equal(0, game.Data.HexObj(5, 4).Regime)
+        Else
+            Assert.DoesNotContain(m, game.Data.UnitObj)
+        End If
+        Assert.Equal(3, screen.HandleMouseClick(640, 805, 1).NewScreen)
+    End Sub
+
+    <Fact>
     Public Sub MakeHQThenSetHQAndCancel()
         Dim game As GameClass = PlayGame()
         Dim hq As Integer = AddUnit(game, 3, 4, 0)

@@ -87,7 +87,7 @@ Public Class CombatAnalysis
 			If game.TempCombat.BattleEnded <= 0 Then k = 1
 			If k = 0 Then
 				' Killed plus normal kills, from the all-groups total slot.
-				i = ustats(uroof, 40, 4) + ustats(uroof, 40, 2)
+				i = ustats(j, 40, 4) + ustats(j, 40, 2)
 				msg = "Lost " & Str(i) & " troops in combat at " & Str(game.TempCombat.CombatTarget.x) & "," & Str(game.TempCombat.CombatTarget.y)
 			End If
         Next j
@@ -167,6 +167,7 @@ Public Class SimpleList
     Public Sub Remove(ByVal tid As Integer)
         Dim i, h As Integer
         h = FindNr(tid)
+        If h = -1 Then Exit Sub
         If h < Counter Then
             For i = h To Counter - 1
                 Id(i) = Id(i + 1)
@@ -310,10 +311,10 @@ Public Class UnitList
 						data(i) = data(i + 1)
 					Next i
 				End If
+				counter -= 1
+				ReDim Preserve unr(counter)
+				ReDim Preserve data(counter)
 			End If
-			counter -= 1
-			ReDim Preserve unr(counter)
-			ReDim Preserve data(counter)
 		End If
 	End Sub
 	Public Function CheckIfPresent(ByVal tunr As Integer) As Boolean

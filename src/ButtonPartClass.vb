@@ -78,6 +78,7 @@ Public Class ButtonPartClass
                 End If
             End If
         End If
+        tgr.Dispose()
         Return OwnBitmap
     End Function
     ''' <summary>
@@ -108,6 +109,7 @@ Public Class ButtonPartClass
                 End If
             End If
         End If
+        tgr.Dispose()
         Return OwnBitmap
     End Function
 End Class

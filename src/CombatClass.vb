@@ -1972,6 +1972,7 @@ Public Class CombatClass
         Dim c As Integer
         Dim u As Integer
         Dim defcount As Integer
+        Dim paradropdone As Boolean
 
         retendround = 0
         defcount = 0
@@ -2100,7 +2101,10 @@ Public Class CombatClass
                                 Next c
                                 ' The paradroppers' losses are rolled from the transport losses
                                 ' when the transports leave in round 5.
-                                DoParaDropperCasualties()
+                                If paradropdone = False Then
+                                    DoParaDropperCasualties()
+                                    paradropdone = True
+                                End If
                                 UList(u).URetreat = CombatRound
                                 UList(u).URetreatMode = 2 'again, make it possible for paras to return
                             End If
@@ -2112,8 +2116,9 @@ Public Class CombatClass
 
                     If CombatType = 9 Then 'PARADROP
                         If CombatRound = 5 Then
-                            If UList(u).UParadropper = False Then
+                            If UList(u).UParadropper = False And paradropdone = False Then
                                 DoParaDropperCasualties()
+                                paradropdone = True
                             End If
                         End If
 
@@ -3247,8 +3252,9 @@ Public Class CombatClass
                         UList(tunr).UApSpend = UList(tunr).UApMoveCost
                     End If
 
-                    modi = game.Data.SFObj(testsf).Ap - UList(tunr).UApSpend
                 End If
+
+                modi = game.Data.SFObj(testsf).Ap - UList(tunr).UApSpend
 
                 If modi < 0 Then
                     modi = 0
@@ -4315,14 +4321,14 @@ Public Class CombatClass
                     furryunit = game.Data.SFTypeObj(IList(tempc).ISFType).UnitGroup
 
                     If CombatType = 3 Or CombatType = 4 Then
-                        tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(furryunit)
-                    Else
                         tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(furryunit)
+                    Else
+                        tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(furryunit)
                     End If
 
                     tries += 1
 
-                    If game.Data.SFTypeObj(IList(tempc).ISFType).Theater <> 2 And (CombatType = BOMB Or CombatType = AIRRECON And CombatType = AIRSUPPLY Or CombatType = AIRLIFT) Then
+                    If game.Data.SFTypeObj(IList(tempc).ISFType).Theater <> 2 And (CombatType = BOMB Or CombatType = AIRRECON Or CombatType = AIRSUPPLY Or CombatType = AIRLIFT) Then
                         tempval = -1
                     End If
 

@@ -10,6 +10,7 @@ Public Class CustomBitmapClass
     Dim g2, g3 As System.Drawing.Graphics
     Dim tmpbmp2 As Bitmap
     Dim tmpbmp3 As Bitmap
+    Dim numberFont, labelFont, bigLabelFont As System.Drawing.Font
 
     Public stdFont1 As System.Drawing.Font
 
@@ -31,6 +32,9 @@ Public Class CustomBitmapClass
 
         ' Pixel units keep the strength digits the same size at any screen DPI.
         stdFont1 = New Font("Arial", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+        numberFont = New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+        labelFont = New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel)
+        bigLabelFont = New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel)
 
     End Sub
 
@@ -83,7 +87,9 @@ Public Class CustomBitmapClass
         ' If no size from 14 down to 7 is 250 wide or less, the loop leaves a at 6 and the title
         ' is drawn at that size.
         For a = 14 To 7 Step -1
-            size = g.MeasureString(game.Data.ActionCardObj(nr).Title, New Font("Arial Black", a))
+            printFont = New Font("Arial Black", a)
+            size = g.MeasureString(game.Data.ActionCardObj(nr).Title, printFont)
+            printFont.Dispose()
             If size.Width <= 250 Then
                 Exit For
             End If
@@ -217,6 +223,7 @@ Public Class CustomBitmapClass
         textobj = New TextAreaClass(game, 282, 10, New Font("Times New Roman", 13, FontStyle.Regular, GraphicsUnit.Pixel), "", False, s, Color.Black, 0, 16, tmpbmp, 15, 275, False, True)
         tmpbmp2 = textobj.Paint
         DrawMod.DrawSimple(g, tmpbmp2, 15, 275)
+        g.Dispose()
         g = Nothing
         DrawActionCard = tmpbmp
     End Function
@@ -253,7 +260,10 @@ Public Class CustomBitmapClass
 
         ' -1 in either dimension means there is no map. A map of width w runs from 0 to w, hence
         ' the +1.
-        If game.Data.MapWidth = -1 Or game.Data.MapHeight = -1 Then Exit Sub
+        If game.Data.MapWidth = -1 Or game.Data.MapHeight = -1 Then
+            tmpg.Dispose()
+            Exit Sub
+        End If
         hexwidth = (bwidth / (game.Data.MapWidth + 1))
         hexheight = (bheight / (game.Data.MapHeight + 1))
         marginheight = 0
@@ -625,6 +635,7 @@ Public Class CustomBitmapClass
             End If
         End If
 
+        tmpg.Dispose()
     End Sub
 
     ''' <summary>
@@ -792,7 +803,7 @@ Public Class CustomBitmapClass
         ' own Regime still decides symbol variants and whether supply marks appear.
         If game.Data.PeopleObj(nn).RegCol > -1 Then regtocolor = game.Data.PeopleObj(nn).RegCol
         ' The regime's counter image is built on first use and kept on the regime.
-        If IsNothing(game.Data.RegimeObj(regtocolor).TempCounter) Then
+        If regtocolor > -1 AndAlso IsNothing(game.Data.RegimeObj(regtocolor).TempCounter) Then
             game.Data.RegimeObj(regtocolor).DoTempCounter()
         End If
         If game.Data.UnitObj(nr).Regime = -1 Then
@@ -870,7 +881,7 @@ Public Class CustomBitmapClass
         End If
 
         ' The national icon is drawn after the stripe so it stays on top.
-        DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(game.Data.RegimeObj(regtocolor).NationalIconSprite), tx, ty)
+        If regtocolor > -1 Then DrawMod.DrawSimple(g2, BitmapStore.GetBitmap(game.Data.RegimeObj(regtocolor).NationalIconSprite), tx, ty)
 
         Dim barrelx, symbolnr3, symbolseen As Integer
 
@@ -1016,9 +1027,15 @@ Public Class CustomBitmapClass
 
         tmprnr = game.Data.UnitObj(nr).Regime
 
-        tmpred = game.Data.RegimeObj(regtocolor).Red2
-        tmpgreen = game.Data.RegimeObj(regtocolor).Green2
-        tmpblue = game.Data.RegimeObj(regtocolor).Blue2
+        If regtocolor > -1 Then
+            tmpred = game.Data.RegimeObj(regtocolor).Red2
+            tmpgreen = game.Data.RegimeObj(regtocolor).Green2
+            tmpblue = game.Data.RegimeObj(regtocolor).Blue2
+        Else
+            tmpred = 255
+            tmpgreen = 255
+            tmpblue = 255
+        End If
 
         red2 = 0
         blue2 = 0
@@ -1133,6 +1150,7 @@ Public Class CustomBitmapClass
 
         End If
         If IsNothing(toG) Then
+            g2.Dispose()
             DrawUnit = tmpbmp2
         Else
             DrawUnit = tmpbmp
@@ -1213,9 +1231,15 @@ Public Class CustomBitmapClass
 
 
             If force > -1 Then
-                tmpred = game.Data.RegimeObj(regnr).Red2
-                tmpgreen = game.Data.RegimeObj(regnr).Green2
-                tmpblue = game.Data.RegimeObj(regnr).Blue2
+                If regnr > -1 Then
+                    tmpred = game.Data.RegimeObj(regnr).Red2
+                    tmpgreen = game.Data.RegimeObj(regnr).Green2
+                    tmpblue = game.Data.RegimeObj(regnr).Blue2
+                Else
+                    tmpred = 255
+                    tmpgreen = 255
+                    tmpblue = 255
+                End If
 
                 blue = 0
                 red = 0
@@ -1229,16 +1253,16 @@ Public Class CustomBitmapClass
 
                 If force > 9999 Then force = 9999
                 power = force
-                Textsize = g2.MeasureString(Trim(Str(power)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+                Textsize = g2.MeasureString(Trim(Str(power)), numberFont)
                 ' Centres the number on x 18 of the 38-wide counter; text 14 px wide starts at 11.
                 leftx = CInt((18 - (Textsize.Width / 2)))
                 ' blue, red and green are always set together, to 0 or to 255, so passing them in
                 ' this order still gives black or white.
-                DrawMod.DrawTextColoured(g2, Trim(Str(power)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx - 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(power)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx + 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(power)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx, 22, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(power)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx, 24, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(power)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx, 23, Color.FromArgb(255, CInt(tmpred), CInt(tmpgreen), CInt(tmpblue)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(power)), numberFont, leftx - 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(power)), numberFont, leftx + 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(power)), numberFont, leftx, 22, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(power)), numberFont, leftx, 24, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(power)), numberFont, leftx, 23, Color.FromArgb(255, CInt(tmpred), CInt(tmpgreen), CInt(tmpblue)))
             End If
 
 
@@ -1264,14 +1288,15 @@ Public Class CustomBitmapClass
                 tmpgreen = 255
                 tmpblue = 255
             End If
-            Textsize = g2.MeasureString("?", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+            Textsize = g2.MeasureString("?", numberFont)
             leftx = CInt((18 - (Textsize.Width / 2)))
-            DrawMod.DrawTextColoured(g2, "?", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx - 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-            DrawMod.DrawTextColoured(g2, "?", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx + 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-            DrawMod.DrawTextColoured(g2, "?", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx, 24, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-            DrawMod.DrawTextColoured(g2, "?", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx, 22, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
-            DrawMod.DrawTextColoured(g2, "?", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), leftx, 23, Color.FromArgb(255, CInt(tmpred), CInt(tmpgreen), CInt(tmpblue)))
+            DrawMod.DrawTextColoured(g2, "?", numberFont, leftx - 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+            DrawMod.DrawTextColoured(g2, "?", numberFont, leftx + 1, 23, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+            DrawMod.DrawTextColoured(g2, "?", numberFont, leftx, 24, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+            DrawMod.DrawTextColoured(g2, "?", numberFont, leftx, 22, Color.FromArgb(255, CInt(blue), CInt(red), CInt(green)))
+            DrawMod.DrawTextColoured(g2, "?", numberFont, leftx, 23, Color.FromArgb(255, CInt(tmpred), CInt(tmpgreen), CInt(tmpblue)))
         End If
+        g2.Dispose()
         DrawHistoryForce = tmpbmp2
     End Function
 
@@ -1422,7 +1447,10 @@ Public Class CustomBitmapClass
                                 If n3 > 1 Then i3 = ((cx * cy) + cx + 1) Mod n3
                                 DrawMod.DrawSimplePart2(g3, game.Data.LandscapeTypeObj(lt).TempHexBitmap, New Rectangle(i3 * 64, 0, 64, 48), New Rectangle(tx, ty, 64, 48))
                             End If
-                            DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(lt).BasicSpriteID(realsprite)), tx, ty)
+                            n3 = CInt(BitmapStore.GetWidth(game.Data.LandscapeTypeObj(lt).BasicSpriteID(realsprite)) / 64)
+                            i3 = 0
+                            If n3 > 1 Then i3 = ((cx * cy) + cx + 1) Mod n3
+                            DrawMod.DrawSimplePart2(g3, BitmapStore.GetBitmap(game.Data.LandscapeTypeObj(lt).BasicSpriteID(realsprite)), New Rectangle(i3 * 64, 0, 64, 48), New Rectangle(tx, ty, 64, 48))
 
                             DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.SHADEDHEX), tx, ty)
                         End If
@@ -1440,6 +1468,7 @@ Public Class CustomBitmapClass
             Else
                 ' A hex without a landscape type comes back empty, before any overlay is drawn.
                 If IsNothing(tempg) Then
+                    g3.Dispose()
                     Return tmpbmp3
                 Else
                     Return Nothing
@@ -1661,7 +1690,7 @@ Public Class CustomBitmapClass
                         n3 = game.Data.HexObj(cx, cy).RiverType(i2)
                         i3 = CInt((BitmapStore.GetWidth(game.Data.RiverTypeObj(n3).BasicSpriteID(i2)) / 64))
                         i4 = 0
-                        coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
+                        coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2 + 1)
                         If i3 > 1 Then
                             If coord.onmap = True Then
                                 ' The variant formula is symmetric in the two hexes' coordinates,
@@ -1702,7 +1731,7 @@ Public Class CustomBitmapClass
                         n3 = game.Data.HexObj(cx, cy).RiverType(i2)
                         i3 = CInt((BitmapStore.GetWidth(game.Data.RiverTypeObj(n3).BasicSpriteID(i2)) / 64))
                         i4 = 0
-                        coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
+                        coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2 + 1)
                         If i3 > 1 Then
                             If coord.onmap = True Then
                                 i4 = ((cx + coord.x) * (coord.y + cy) + (coord.x + cx) + 1) Mod i3
@@ -1804,7 +1833,7 @@ Public Class CustomBitmapClass
                         For i2 = 1 To 6
                             coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
                             If coord.onmap Then
-                                If game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
+                                If game.Data.HexObj(coord.x, coord.y).LandscapeType > -1 AndAlso game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
                                     If game.Data.HexObj(coord.x, coord.y).Regime <> game.Data.HexObj(cx, cy).Regime Then
                                         counter = 1
                                     End If
@@ -1826,7 +1855,7 @@ Public Class CustomBitmapClass
                     For i2 = 1 To 6
                         coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
                         If coord.onmap Then
-                            If game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
+                            If game.Data.HexObj(coord.x, coord.y).LandscapeType > -1 AndAlso game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
                                 If game.EditObj.HisOwner(coord.x, coord.y) <> game.EditObj.HisOwner(cx, cy) Then
                                     counter = 1
                                 End If
@@ -1842,7 +1871,7 @@ Public Class CustomBitmapClass
                             For i2 = 1 To 6
                                 coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
                                 If coord.onmap Then
-                                    If game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
+                                    If game.Data.HexObj(coord.x, coord.y).LandscapeType > -1 AndAlso game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
                                         If game.Data.HexObj(coord.x, coord.y).Regime <> game.Data.HexObj(cx, cy).Regime Then
                                             ' Directions run 1 to 6 while BORDER is indexed 0 to
                                             ' 5.
@@ -1858,7 +1887,7 @@ Public Class CustomBitmapClass
                         For i2 = 1 To 6
                             coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
                             If coord.onmap Then
-                                If game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
+                                If game.Data.HexObj(coord.x, coord.y).LandscapeType > -1 AndAlso game.Data.LandscapeTypeObj(game.Data.HexObj(coord.x, coord.y).LandscapeType).IsSea = False Then
                                     If game.EditObj.HisOwner(coord.x, coord.y) <> game.EditObj.HisOwner(cx, cy) Then
                                         DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.BORDER(i2 - 1)), tx, ty)
                                     End If
@@ -1966,25 +1995,25 @@ Public Class CustomBitmapClass
                         DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.REDOVAL), tx + 7, ty + 3)
                         i = game.Data.HexObj(cx, cy).SupplyLost(game.Data.Turn)
                         If i > 999 Then i = 999
-                        DrawMod.DrawText(g3, Str(i), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx + 6, ty + 5)
+                        DrawMod.DrawText(g3, Str(i), numberFont, tx + 6, ty + 5)
                     End If
                     If game.Data.HexObj(cx, cy).PowerPointsLost(game.Data.Turn) > 0 Then
                         DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.REDOVAL), tx + 35, ty + 3)
                         i = game.Data.HexObj(cx, cy).PowerPointsLost(game.Data.Turn)
                         If i > 999 Then i = 999
-                        DrawMod.DrawText(g3, Str(i), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx + 34, ty + 5)
+                        DrawMod.DrawText(g3, Str(i), numberFont, tx + 34, ty + 5)
                     End If
                     If game.Data.HexObj(cx, cy).SupplyKilled(game.Data.Turn) > 0 Then
                         DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.BLUEOVAL), tx + 7, ty + 23)
                         i = game.Data.HexObj(cx, cy).SupplyKilled(game.Data.Turn)
                         If i > 999 Then i = 999
-                        DrawMod.DrawText(g3, Str(i), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx + 6, ty + 25)
+                        DrawMod.DrawText(g3, Str(i), numberFont, tx + 6, ty + 25)
                     End If
                     If game.Data.HexObj(cx, cy).PowerPointsKilled(game.Data.Turn) > 0 Then
                         DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.BROWNOVAL), tx + 35, ty + 23)
                         i = game.Data.HexObj(cx, cy).PowerPointsKilled(game.Data.Turn)
                         If i > 999 Then i = 999
-                        DrawMod.DrawText(g3, Str(i), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx + 34, ty + 25)
+                        DrawMod.DrawText(g3, Str(i), numberFont, tx + 34, ty + 25)
                     End If
                 End If
             End If
@@ -2008,25 +2037,25 @@ Public Class CustomBitmapClass
                         If game.Data.HexObj(cx, cy).LabelType1 = 5 Then tmpcolor = Color.Yellow
                         tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText1, 5))
                         If Len(tempstring) >= 1 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 7, ty + 6, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), labelFont, tx + 7, ty + 6, tmpcolor)
                         End If
                         If Len(tempstring) >= 2 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 17, ty + 6, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), labelFont, tx + 17, ty + 6, tmpcolor)
                         End If
                         If Len(tempstring) >= 3 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 27, ty + 6, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), labelFont, tx + 27, ty + 6, tmpcolor)
                         End If
                         If Len(tempstring) >= 4 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 37, ty + 6, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), labelFont, tx + 37, ty + 6, tmpcolor)
                         End If
                         If Len(tempstring) >= 5 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 48, ty + 6, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), labelFont, tx + 48, ty + 6, tmpcolor)
                         End If
                     Else
                         ' just display one letter, big and bold
                         If Len(game.Data.HexObj(cx, cy).LabelText1) > 0 Then
                             tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText1, 1))
-                            textsize = g3.MeasureString((Left(tempstring, 1)), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel))
+                            textsize = g3.MeasureString((Left(tempstring, 1)), bigLabelFont)
                             tmpcolor = Color.Transparent
                             If game.Data.HexObj(cx, cy).LabelType1 = 6 Then tmpcolor = Color.White
                             If game.Data.HexObj(cx, cy).LabelType1 = 7 Then tmpcolor = Color.Blue
@@ -2034,7 +2063,7 @@ Public Class CustomBitmapClass
                             If game.Data.HexObj(cx, cy).LabelType1 = 9 Then tmpcolor = Color.Red
                             If game.Data.HexObj(cx, cy).LabelType1 = 10 Then tmpcolor = Color.Yellow
                             If Len(tempstring) >= 1 Then
-                                DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel), tx + 32 - textsize.Width / 2, ty + 4, tmpcolor)
+                                DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), bigLabelFont, tx + 32 - textsize.Width / 2, ty + 4, tmpcolor)
                             End If
                         End If
                     End If
@@ -2051,25 +2080,25 @@ Public Class CustomBitmapClass
                         If game.Data.HexObj(cx, cy).LabelType2 = 5 Then tmpcolor = Color.Yellow
                         tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText2, 5))
                         If Len(tempstring) >= 1 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 7, ty + 30, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), labelFont, tx + 7, ty + 30, tmpcolor)
                         End If
                         If Len(tempstring) >= 2 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 17, ty + 30, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), labelFont, tx + 17, ty + 30, tmpcolor)
                         End If
                         If Len(tempstring) >= 3 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 27, ty + 30, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), labelFont, tx + 27, ty + 30, tmpcolor)
                         End If
                         If Len(tempstring) >= 4 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 37, ty + 30, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), labelFont, tx + 37, ty + 30, tmpcolor)
                         End If
                         If Len(tempstring) >= 5 Then
-                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 48, ty + 30, tmpcolor)
+                            DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), labelFont, tx + 48, ty + 30, tmpcolor)
                         End If
                     Else
                         ' just display one letter, big and bold
                         If Len(game.Data.HexObj(cx, cy).LabelText2) > 0 Then
                             tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText2, 1))
-                            textsize = g3.MeasureString((Left(tempstring, 1)), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel))
+                            textsize = g3.MeasureString((Left(tempstring, 1)), bigLabelFont)
                             tmpcolor = Color.Transparent
                             If game.Data.HexObj(cx, cy).LabelType2 = 6 Then tmpcolor = Color.White
                             If game.Data.HexObj(cx, cy).LabelType2 = 7 Then tmpcolor = Color.Blue
@@ -2077,7 +2106,7 @@ Public Class CustomBitmapClass
                             If game.Data.HexObj(cx, cy).LabelType2 = 9 Then tmpcolor = Color.Red
                             If game.Data.HexObj(cx, cy).LabelType2 = 10 Then tmpcolor = Color.Yellow
                             If Len(tempstring) >= 1 Then
-                                DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel), tx + 32 - textsize.Width / 2, ty + 28, tmpcolor)
+                                DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), bigLabelFont, tx + 32 - textsize.Width / 2, ty + 28, tmpcolor)
                             End If
                         End If
                     End If
@@ -2227,7 +2256,7 @@ Public Class CustomBitmapClass
                             n3 = game.Data.HexObj(cx, cy).RiverType(i2)
                             i3 = CInt((BitmapStore.GetWidth(game.Data.RiverTypeObj(n3).BasicSpriteID(i2)) / 64))
                             i4 = 0
-                            coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2)
+                            coord = game.HandyFunctionsObj.HexNeighbour(cx, cy, i2 + 1)
                             If i3 > 1 Then
                                 If coord.onmap = True Then
                                     i4 = ((cx + coord.x) * (coord.y + cy) + (coord.x + cx) + 1) Mod i3
@@ -2267,25 +2296,25 @@ Public Class CustomBitmapClass
                                 If game.Data.HexObj(cx, cy).LabelType1 = 5 Then tmpcolor = Color.Yellow
                                 tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText1, 5))
                                 If Len(tempstring) >= 1 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 7, ty + 6, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), labelFont, tx + 7, ty + 6, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 2 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 17, ty + 6, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), labelFont, tx + 17, ty + 6, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 3 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 27, ty + 6, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), labelFont, tx + 27, ty + 6, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 4 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 37, ty + 6, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), labelFont, tx + 37, ty + 6, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 5 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 48, ty + 6, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), labelFont, tx + 48, ty + 6, tmpcolor)
                                 End If
                             Else
                                 ' just display one letter, big and bold
                                 If Len(game.Data.HexObj(cx, cy).LabelText1) > 0 Then
                                     tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText1, 1))
-                                    textsize = g3.MeasureString((Left(tempstring, 1)), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel))
+                                    textsize = g3.MeasureString((Left(tempstring, 1)), bigLabelFont)
                                     tmpcolor = Color.Transparent
                                     If game.Data.HexObj(cx, cy).LabelType1 = 6 Then tmpcolor = Color.White
                                     If game.Data.HexObj(cx, cy).LabelType1 = 7 Then tmpcolor = Color.Blue
@@ -2293,7 +2322,7 @@ Public Class CustomBitmapClass
                                     If game.Data.HexObj(cx, cy).LabelType1 = 9 Then tmpcolor = Color.Red
                                     If game.Data.HexObj(cx, cy).LabelType1 = 10 Then tmpcolor = Color.Yellow
                                     If Len(tempstring) >= 1 Then
-                                        DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel), tx + 32 - textsize.Width / 2, ty + 4, tmpcolor)
+                                        DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), bigLabelFont, tx + 32 - textsize.Width / 2, ty + 4, tmpcolor)
                                     End If
                                 End If
                             End If
@@ -2310,25 +2339,25 @@ Public Class CustomBitmapClass
                                 If game.Data.HexObj(cx, cy).LabelType2 = 5 Then tmpcolor = Color.Yellow
                                 tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText2, 5))
                                 If Len(tempstring) >= 1 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 7, ty + 30, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), labelFont, tx + 7, ty + 30, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 2 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 17, ty + 30, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 2, 1), labelFont, tx + 17, ty + 30, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 3 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 27, ty + 30, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 3, 1), labelFont, tx + 27, ty + 30, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 4 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 37, ty + 30, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 4, 1), labelFont, tx + 37, ty + 30, tmpcolor)
                                 End If
                                 If Len(tempstring) >= 5 Then
-                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), New Font("Courier New", 12, FontStyle.Bold, GraphicsUnit.Pixel), tx + 48, ty + 30, tmpcolor)
+                                    DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 5, 1), labelFont, tx + 48, ty + 30, tmpcolor)
                                 End If
                             Else
                                 ' just display one letter, big and bold
                                 If Len(game.Data.HexObj(cx, cy).LabelText2) > 0 Then
                                     tempstring = UCase(Left(game.Data.HexObj(cx, cy).LabelText2, 1))
-                                    textsize = g3.MeasureString((Left(tempstring, 1)), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel))
+                                    textsize = g3.MeasureString((Left(tempstring, 1)), bigLabelFont)
                                     tmpcolor = Color.Transparent
                                     If game.Data.HexObj(cx, cy).LabelType2 = 6 Then tmpcolor = Color.White
                                     If game.Data.HexObj(cx, cy).LabelType2 = 7 Then tmpcolor = Color.Blue
@@ -2336,7 +2365,7 @@ Public Class CustomBitmapClass
                                     If game.Data.HexObj(cx, cy).LabelType2 = 9 Then tmpcolor = Color.Red
                                     If game.Data.HexObj(cx, cy).LabelType2 = 10 Then tmpcolor = Color.Yellow
                                     If Len(tempstring) >= 1 Then
-                                        DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), New Font("Arial Black", 16, FontStyle.Bold, GraphicsUnit.Pixel), tx + 32 - textsize.Width / 2, ty + 28, tmpcolor)
+                                        DrawMod.DrawTextColouredOutline(g3, Mid(tempstring, 1, 1), bigLabelFont, tx + 32 - textsize.Width / 2, ty + 28, tmpcolor)
                                     End If
                                 End If
                             End If
@@ -2477,6 +2506,7 @@ Public Class CustomBitmapClass
         End If
 
         If IsNothing(tempg) Then
+            g3.Dispose()
             Return tmpbmp3
         Else
             Return Nothing

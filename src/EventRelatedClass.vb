@@ -1634,7 +1634,7 @@ Public Class EventRelatedClass
 
                                     For tty = 0 To game.Data.MapHeight
 
-                                        If game.Data.HexObj(ttx, tty).AreaCode(areaslot) = unitstoareacode And game.Data.HexObj(ttx, tty).Regime = game.Data.HexObj(ttx, tty).Regime Then
+                                        If game.Data.HexObj(ttx, tty).AreaCode(areaslot) = unitstoareacode And game.Data.HexObj(ttx, tty).Regime = game.Data.HexObj(tx, ty).Regime Then
 
                                             tl = game.HandyFunctionsObj.Distance(tx, ty, ttx, tty)
                                             ttc = ttc + 1

@@ -63,6 +63,7 @@ Public Class Form1
             RT = System.Drawing.Graphics.FromHwnd(Me.Handle)
             ' Only the invalidated clip rectangle is copied from the screen image.
             DrawSimplePart(RT, Screeny.Paint, e.ClipRectangle)
+            RT.Dispose()
         End If
         RT = Nothing
     End Sub
@@ -152,6 +153,7 @@ Public Class Form1
         If tempreturn.flag = True Then
             RT = System.Drawing.Graphics.FromHwnd(Me.Handle)
             DrawSimple(RT, Screeny.Paint, 0, 0)
+            RT.Dispose()
         End If
     End Sub
 
@@ -254,11 +256,13 @@ Public Class Form1
             If RetVar.NewScreen = 9 Then Screeny = New StatsScreenClass(Game)
             RT = System.Drawing.Graphics.FromHwnd(Me.Handle)
             DrawSimple(RT, Screeny.Paint(), 0, 0)
+            RT.Dispose()
             RetVar.flag = False
         End If
         If RetVar.flag = True Then 'then screen didn't change but content did
             RT = System.Drawing.Graphics.FromHwnd(Me.Handle)
             DrawSimple(RT, Screeny.Paint, 0, 0)
+            RT.Dispose()
         End If
     End Sub
 

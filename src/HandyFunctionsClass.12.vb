@@ -547,6 +547,8 @@ Partial Public Class HandyFunctionsclass
         picturemap.Save(fs1, Imaging.ImageFormat.Jpeg)
         fs1.Close()
         imagegraph.Dispose()
+        bm.Dispose()
+        picturemap.Dispose()
         picturemap = Nothing
         game.EditObj.PrefShowFOW = k
         game.CornerX = oldx

@@ -197,8 +197,8 @@ Partial Public Class HandyFunctionsclass
                     Next a
                 End If
 
+                tl = .LocTypeCounter
                 If NewData.LocTypeCounter > .LocTypeCounter Then
-                    tl = .LocTypeCounter
                     .LocTypeCounter = NewData.LocTypeCounter
                     ReDim Preserve .LocTypeObj(NewData.LocTypeCounter)
                 End If
@@ -222,8 +222,8 @@ Partial Public Class HandyFunctionsclass
                     Next a
                 End If
 
+                tl = .SFTypeCounter
                 If NewData.SFTypeCounter > .SFTypeCounter Then
-                    tl = .SFTypeCounter
                     .SFTypeCounter = NewData.SFTypeCounter
                     ReDim Preserve .SFTypeObj(NewData.SFTypeCounter)
                 End If
@@ -259,8 +259,8 @@ Partial Public Class HandyFunctionsclass
                     End If
                 End If
 
+                tl = .ItemTypeCounter
                 If NewData.ItemTypeCounter > .ItemTypeCounter Then
-                    tl = .ItemTypeCounter
                     .ItemTypeCounter = NewData.ItemTypeCounter
                     ReDim Preserve .ItemTypeObj(NewData.ItemTypeCounter)
                 End If
@@ -304,8 +304,8 @@ Partial Public Class HandyFunctionsclass
                 End If
 
 
+                tl = .ResearchCounter
                 If NewData.ResearchCounter > .ResearchCounter Then
-                    tl = .ResearchCounter
                     .ResearchCounter = NewData.ResearchCounter
                     ReDim Preserve .ResearchObj(NewData.ResearchCounter)
                 End If
@@ -512,7 +512,7 @@ Partial Public Class HandyFunctionsclass
                 ReDim Preserve .RiverTypeObj(NewData.RiverTypeCounter)
             End If
             If NewData.RiverTypeCounter > - 1 Then
-                For a = 0 To .RiverTypeCounter
+                For a = 0 To NewData.RiverTypeCounter
                     .RiverTypeObj(a) = NewData.RiverTypeObj(a)
                 Next a
             End If
@@ -521,7 +521,7 @@ Partial Public Class HandyFunctionsclass
                 ReDim Preserve .LocTypeObj(NewData.LocTypeCounter)
             End If
             If NewData.LocTypeCounter > - 1 Then
-                For a = 0 To .LocTypeCounter
+                For a = 0 To NewData.LocTypeCounter
                     .LocTypeObj(a) = NewData.LocTypeObj(a)
                 Next a
             End If
@@ -530,8 +530,8 @@ Partial Public Class HandyFunctionsclass
                 .SFTypeCounter = NewData.SFTypeCounter
                 ReDim Preserve .SFTypeObj(NewData.SFTypeCounter)
             End If
-            If .SFTypeCounter > - 1 Then
-                For a = 0 To .SFTypeCounter
+            If NewData.SFTypeCounter > - 1 Then
+                For a = 0 To NewData.SFTypeCounter
                     .SFTypeObj(a) = NewData.SFTypeObj(a)
                 Next a
             End If
@@ -540,8 +540,8 @@ Partial Public Class HandyFunctionsclass
                 .PeopleCounter = NewData.PeopleCounter
                 ReDim Preserve .PeopleObj(NewData.PeopleCounter)
             End If
-            If .PeopleCounter > - 1 Then
-                For a = 0 To .PeopleCounter
+            If NewData.PeopleCounter > - 1 Then
+                For a = 0 To NewData.PeopleCounter
                     .PeopleObj(a) = NewData.PeopleObj(a)
                 Next a
             End If
@@ -550,8 +550,8 @@ Partial Public Class HandyFunctionsclass
                 .ItemTypeCounter = NewData.ItemTypeCounter
                 ReDim Preserve .ItemTypeObj(NewData.ItemTypeCounter)
             End If
-            If .ItemTypeCounter > - 1 Then
-                For a = 0 To .ItemTypeCounter
+            If NewData.ItemTypeCounter > - 1 Then
+                For a = 0 To NewData.ItemTypeCounter
                     .ItemTypeObj(a) = NewData.ItemTypeObj(a)
                 Next a
             End If
@@ -560,8 +560,8 @@ Partial Public Class HandyFunctionsclass
                 .LandscapeTypeCounter = NewData.LandscapeTypeCounter
                 ReDim Preserve .LandscapeTypeObj(NewData.LandscapeTypeCounter)
             End If
-            If .LandscapeTypeCounter > - 1 Then
-                For a = 0 To .LandscapeTypeCounter
+            If NewData.LandscapeTypeCounter > - 1 Then
+                For a = 0 To NewData.LandscapeTypeCounter
                     .LandscapeTypeObj(a) = NewData.LandscapeTypeObj(a)
                 Next a
             End If
@@ -570,8 +570,8 @@ Partial Public Class HandyFunctionsclass
                 .ResearchCounter = NewData.ResearchCounter
                 ReDim Preserve .ResearchObj(NewData.ResearchCounter)
             End If
-            If .ResearchCounter > - 1 Then
-                For a = 0 To .ResearchCounter
+            If NewData.ResearchCounter > - 1 Then
+                For a = 0 To NewData.ResearchCounter
                     .ResearchObj(a) = NewData.ResearchObj(a)
                 Next a
             End If

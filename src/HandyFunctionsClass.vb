@@ -168,8 +168,8 @@ Partial Public Class HandyFunctionsclass
         Dim PP As Integer
 
         For i As Integer = 0 To game.Data.UnitCounter
-            ' This counts units of the regime whose turn it is, limited to those with PreDef -1.
-            If game.Data.UnitObj(i).Regime = game.Data.Turn AndAlso game.Data.UnitObj(i).PreDef = -1 Then
+            ' This counts units of the given regime, limited to those with PreDef -1.
+            If game.Data.UnitObj(i).Regime = regnr AndAlso game.Data.UnitObj(i).PreDef = -1 Then
                 PP += GetPowerPtsAbsolute(i, True, True)
             End If
         Next
@@ -336,9 +336,9 @@ Partial Public Class HandyFunctionsclass
                             ' record different values for the same event.
                             .Force = game.HandyFunctionsObj.GetForceForHex(x, y, regnr)
 
-                            If (game.Data.HexObj(x, y).Regime = -1) Then
+                            If (overruleownership <= -1 AndAlso game.Data.HexObj(x, y).Regime = -1) Then
                                 .Ownership = game.HandyFunctionsObj.GetRegimeForForceForHex(x, y)
-                            Else
+                            ElseIf overruleownership <= -1 Then
                                 .Ownership = game.Data.HexObj(x, y).Regime
                             End If
 

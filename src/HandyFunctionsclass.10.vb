@@ -628,7 +628,7 @@ Partial Public Class HandyFunctionsclass
         If game.Data.Round = 0 Then
             height = height + 100
         End If
-        game.CornerY = CInt(game.SelectY - (game.ScreenHeight / 2 - height) / 48)
+        game.CornerY = CInt(game.SelectY - ((game.ScreenHeight - height) / 2) / 48)
 
         If game.CornerX < 0 Then
             game.CornerX = 0
@@ -860,7 +860,7 @@ Partial Public Class HandyFunctionsclass
         End If
         If hq = -1 Then Return False
 
-        cost = cost * qty
+        cost = CInt(cost * qty / game.Data.RuleVar(77))
 
         If game.Data.UnitObj(hq).Supply >= cost Then Return True
 

@@ -102,6 +102,8 @@ Partial Public Class HandyFunctionsclass
                     End If
                 Next tempint
             End If
+
+            If bestfoundunit > -1 Then Return bestfoundunit
         End If
 
         'we did not find any unit so create a new unit only if you have enough resource

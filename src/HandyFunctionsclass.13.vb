@@ -34,21 +34,24 @@ Partial Public Class HandyFunctionsclass
         readlen = CInt(fentry.Size)
 
 
-        fStream = New FileStream(ZipFile, FileMode.Create)
-        w = New BinaryWriter(fStream, System.Text.Encoding.ASCII)
-        Dim bytes1(4096) As Byte
+        Try
+            fStream = New FileStream(ZipFile, FileMode.Create)
+            w = New BinaryWriter(fStream, System.Text.Encoding.ASCII)
+            Dim bytes1(4096) As Byte
 
-        Do While readlen > 0
-            If readlen < 4097 Then
-                readlen = readlen
-            End If
-            readlen = unzipinzipstream.Read(bytes1, 0, bytes1.Length)
-            w.Write(bytes1, 0, readlen)
-        Loop
+            Do While readlen > 0
+                If readlen < 4097 Then
+                    readlen = readlen
+                End If
+                readlen = unzipinzipstream.Read(bytes1, 0, bytes1.Length)
+                w.Write(bytes1, 0, readlen)
+            Loop
 
-        unzipinzipstream.Close()
-        w.Close()
-        fStream.Close()
+        Finally
+            unzipinzipstream.Close()
+            If w IsNot Nothing Then w.Close()
+            If fStream IsNot Nothing Then fStream.Close()
+        End Try
 
 
         System.IO.File.Delete(fakefilename)
@@ -136,36 +139,41 @@ Partial Public Class HandyFunctionsclass
             HttpWReq = System.Net.HttpWebRequest.Create(url)
             HttpWReq.Timeout = 500
             HttpWResp = HttpWReq.GetResponse()
-            ResponseStream = HttpWResp.GetResponseStream()
-            If System.IO.File.Exists(savename) Then
-                Try
-                    FileInfo = New System.IO.FileInfo(savename)
-                    If FileInfo.Length = HttpWResp.ContentLength Then
-                        ResponseStream.Close()
-                        HttpWResp.Close()
-                        HttpWReq = Nothing
-                        Exit Function
-                    End If
-                Catch
-                End Try
-                FileInfo = Nothing
-            End If
-            Dim ByteBuffer(1000000) As Byte
-            Dim As_B As Integer = ByteBuffer.Length
-            Dim BytesRd As Integer = 0
-            Do While As_B > 0
-                Dim n As Integer = ResponseStream.Read(ByteBuffer, BytesRd, As_B)
-                If n = 0 Then Exit Do
-                BytesRd += n
-                As_B -= n
-            Loop
-            FLs = New System.IO.FileStream(savename, IO.FileMode.Create, IO.FileAccess.Write)
-            FLs.Write(ByteBuffer, 0, BytesRd)
-            ResponseStream.Close()
-            FLs.Close()
-            HttpWResp.Close()
-            HttpWReq = Nothing
-            Exit Function
+            Try
+                ResponseStream = HttpWResp.GetResponseStream()
+                If System.IO.File.Exists(savename) Then
+                    Try
+                        FileInfo = New System.IO.FileInfo(savename)
+                        If FileInfo.Length = HttpWResp.ContentLength Then
+                            ResponseStream.Close()
+                            HttpWResp.Close()
+                            HttpWReq = Nothing
+                            Exit Function
+                        End If
+                    Catch
+                    End Try
+                    FileInfo = Nothing
+                End If
+                Dim ByteBuffer(1000000) As Byte
+                Dim As_B As Integer = ByteBuffer.Length
+                Dim BytesRd As Integer = 0
+                FLs = New System.IO.FileStream(savename, IO.FileMode.Create, IO.FileAccess.Write)
+                Do
+                    Dim n As Integer = ResponseStream.Read(ByteBuffer, 0, As_B)
+                    If n = 0 Then Exit Do
+                    FLs.Write(ByteBuffer, 0, n)
+                    BytesRd += n
+                Loop
+                ResponseStream.Close()
+                FLs.Close()
+                HttpWResp.Close()
+                HttpWReq = Nothing
+                Exit Function
+            Finally
+                If FLs IsNot Nothing Then FLs.Close()
+                If ResponseStream IsNot Nothing Then ResponseStream.Close()
+                HttpWResp.Close()
+            End Try
 #End If
         Catch
         End Try
@@ -279,7 +287,7 @@ Partial Public Class HandyFunctionsclass
                         Next
                     End If
                 End If
-                If game.Data.RegimeObj(i).LoadTransferUnit = True Then
+                If i <= Me.game.Data.RegimeCounter AndAlso game.Data.RegimeObj(i).LoadTransferUnit = True Then
                     For oldnewstep = 0 To 1
 
                         For un = 0 To Me.game.Data.UnitCounter
@@ -367,7 +375,7 @@ Partial Public Class HandyFunctionsclass
                         tgap.Data.UnitObj(un).TempOldNr = -1
                     Next
                 End If
-                game.Data.RegimeObj(i).LoadTransferUnit = False
+                If i <= Me.game.Data.RegimeCounter Then game.Data.RegimeObj(i).LoadTransferUnit = False
             Next
         Else
             MsgBox("File could not be found or op. is cancelled. Faulty event that tries to load new scenario. Scenario Bug.", , "Advanced Tactics")
@@ -390,7 +398,7 @@ Partial Public Class HandyFunctionsclass
         game.HandyFunctionsObj.RedimStats()
         game.HandyFunctionsObj.DoResMod()
 
-        For i = 0 To 499
+        For i = 400 To 499
             game.Data.GameSlot(i) = tempgameslot(i)
         Next
         For i = 0 To game.Data.RegimeCounter

@@ -70,6 +70,24 @@ Public Class TurnTests
     End Sub
 
     <Fact>
+    Public Sub NextScenarioKeepsItsOwnSlotsAndTakesOverTheCarriedOnes()
+        Dim game As GameClass = TwoRegimes()
+        Dim file As String = System.IO.Path.Combine(TempFolder(), "next.at2")
+        game.Data.GameSlot(5) = 7
+        game.Data.serialize(file)
+        game.HandyFunctionsObj.ZipFile(file)
+        game.Data.GameSlot(5) = 0
+        game.Data.GameSlot(450) = 3
+        game.Data.LoadGame = file
+        game.Data.InTurn = False
+        game.EditObj.Phase = -1
+        Dim screen As New GameLoopScreenClass(game)
+        screen.HandleTimer()
+        Assert.Equal(7, game.Data.GameSlot(5))
+        Assert.Equal(3, game.Data.GameSlot(450))
+    End Sub
+
+    <Fact>
     Public Sub LoopSkipsSleepingAndComputerRegimesAndRaisesRoundAfterTheLast()
         Dim game As GameClass = TwoRegimes()
         game.Data.AddRegime()

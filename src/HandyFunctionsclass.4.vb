@@ -58,7 +58,7 @@ Partial Public Class HandyFunctionsclass
             Next i
 
             suppscarried = game.Data.UnitObj(unr).Supply
-            If suppscarried = 0 Then
+            If suppscarried = 0 Or needscarry = 0 Then
                 Return 0
             Else
                 Return Int(suppscarried / needscarry * 100)

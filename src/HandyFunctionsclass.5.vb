@@ -149,7 +149,7 @@ Partial Public Class HandyFunctionsclass
                             If game.Data.SFTypeObj(loopsf).MoveRedux <> 0 Then realcost = Int(realcost * ((100 - game.Data.SFTypeObj(loopsf).MoveRedux) / 100))
 
                         Else
-                            If EngineerTest = True Then
+                            If EngineerTest = True And game.Data.RuleVar(32) > -1 Then
                                 ' Engineer test with no road: the cost is priced as road type
                                 ' RuleVar(32) times 1.5, so an overrule of 10 becomes 15, and
                                 ' MoveRedux then applies.
@@ -1009,7 +1009,7 @@ Partial Public Class HandyFunctionsclass
         If theater = 1 Or theater = 99 Then
             If SeaBlock = True Then
                 If game.Data.LandscapeTypeObj(ltyp).IsSea Then
-                    EnemyNavyAround(x2, y2, byregnr)
+                    If EnemyNavyAround(x2, y2, byregnr) Then realcost = 9999
                 End If
             End If
         End If

@@ -311,7 +311,7 @@ Partial Public Class HandyFunctionsclass
                 ' the unit's hex.
                 If entr > 0 Then
                     game.Data.SFObj(sfnr).CurrentEntrench = Int(((game.Data.SFObj(sfnr).Qty * game.Data.SFObj(sfnr).CurrentEntrench) + (Qty * entr)) / (game.Data.SFObj(sfnr).Qty + Qty))
-                Else
+                ElseIf game.Data.UnitObj(unr).X > -1 Then
                     game.Data.SFObj(sfnr).CurrentEntrench = Int((((game.Data.SFObj(sfnr).CurrentEntrench * game.Data.SFObj(sfnr).Qty) + (Qty * game.Data.LandscapeTypeObj(game.Data.HexObj(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y).LandscapeType).DefBonus(game.Data.SFTypeObj(SfType).UnitGroup))) / (game.Data.SFObj(sfnr).Qty + Qty)))
                 End If
                 ' Ap is overwritten, not averaged, so the merged group gets the incoming value.
@@ -582,6 +582,7 @@ Partial Public Class HandyFunctionsclass
                 ' A result of 0 or less shows no warning.
                 If s > 0 And s < 50 Then
                     MsgBox("Save aborted. Volume must have at least 50mb free memory in order to save.")
+                    Return Nothing
 
                 End If
 

@@ -161,8 +161,8 @@ Partial Public Class HandyFunctionsclass
                     If tempint = -1 Then
                         tempint = y : tempint2 = tempint2 + 1
                     Else
+                        If tempint <> y Then tempint2 = tempint2 + 1
                         tempint = y
-                        If tempint <> game.Data.UnitObj(y).HQ Then tempint2 = tempint2 + 1
                     End If
                 End If
             Next

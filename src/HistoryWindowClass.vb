@@ -474,6 +474,8 @@ Public Class HistoryWindowClass
             info5id = AddSubPart(New TextPartClass(game.EditObj.HisInfoString, New Font("Times New Roman", 19, FontStyle.Bold, GraphicsUnit.Pixel), 600, 20, True, -1, "", False, False), 400, 25, 600, 20, 0)
         End If
 
+        graphicsobj.Dispose()
+
     End Sub
     ''' <summary>
     ''' Key 27 is Escape and 80 is P.
@@ -605,10 +607,10 @@ Public Class HistoryWindowClass
                         Else
                             ' Always advances at least one group, then keeps going until a group
                             ' holds a battle or the end is reached.
+                            game.EditObj.TempCoordList = New CoordList
                             Do
                                 Forward(1)
 
-                                game.EditObj.TempCoordList = New CoordList
                                 Curstep += 1
                             Loop While game.EditObj.HisAttackType = -1 And Curstep < EndStep
                         End If

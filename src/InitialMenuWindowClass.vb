@@ -71,11 +71,14 @@ Public Class InitialMenuWindowClass
 
         Temp1 = "v1.23b"
 
+        Dim VersionFont As New Font("Arial", 13, FontStyle.Bold, GraphicsUnit.Pixel)
         Dimension = MyGraphics.MeasureString(Temp1, _
-         New Font("Arial", 13, FontStyle.Bold, GraphicsUnit.Pixel))
+         VersionFont)
         X = CInt(512 - (Dimension.Width / 2))
-        Call DrawText(MyGraphics, Temp1, New Font("Arial", 13, FontStyle.Bold, GraphicsUnit.Pixel), 5, 10)
+        Call DrawText(MyGraphics, Temp1, VersionFont, 5, 10)
         Call DrawBlock(MyGraphics, 50, 580, 920, 155, 0, 0, 0, 150)
+        VersionFont.Dispose()
+        MyGraphics.Dispose()
 
 
         opt4 = AddSubPart(New TextButtonPartClass("Load Scenario", 250, "", OwnBitmap, 85, 600, False, False), 85, 600, 250, 35, 1)

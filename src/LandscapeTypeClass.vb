@@ -416,8 +416,10 @@
             For i = 0 To BasicSpriteCounter
                 BitmapStore.RemoveBitmapNr(BasicSpriteID(i))
                 BitmapStore.RemoveBitmapNr(BasicPicID(i))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID2(i))
             Next
         End If
+        BitmapStore.RemoveBitmapNr(PreHexPicID)
         ' Layer IDs are released only when SpecialLayer is True, the same condition LoadSprites
         ' uses to load them.
         If SpecialLayer = True Then

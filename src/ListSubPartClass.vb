@@ -318,6 +318,7 @@ Public Class ListSubPartClass
             End If
         End If
 
+        og.Dispose()
         Return OwnBitmap
     End Function
 

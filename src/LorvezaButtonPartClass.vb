@@ -39,6 +39,7 @@ Public Class LorvezaButtonPartClass
       DrawMod.Draw(tgr, BitmapStore.GetBitmap(DrawMod.TGame.BUTTONSTEVE1), 0, 0, 0, 0, 0, 0.2)
       DrawMod.Draw(tgr, BitmapStore.GetBitmap(OwnBitmapNr), 2, 2, 0, 0, 0, 0.4)
     End If
+    tgr.Dispose()
     Return OwnBitmap
   End Function
   Public Overrides Function PaintOverlay() As Bitmap
@@ -56,6 +57,7 @@ Public Class LorvezaButtonPartClass
       DrawMod.Draw(tgr, BitmapStore.GetBitmap(DrawMod.TGame.BUTTONSTEVE1), 0, 0, 0, 0, 0, 0.2)
       DrawMod.Draw(tgr, BitmapStore.GetBitmap(OwnBitmapNr), 2, 2, 0, 0, 0, 0.4)
     End If
+    tgr.Dispose()
     Return OwnBitmap
   End Function
 End Class

@@ -232,7 +232,7 @@ Public Class MapWindowClass
                             ' becomes the new target, provided it is neither the ordering unit nor
                             ' the current target.
                             If b = 2 AndAlso game.Data.Round > 0 AndAlso game.EditObj.OrderType = 9 Then
-                                If game.EditObj.UnitSelected > -1 AndAlso game.EditObj.OrderTarget <> game.EditObj.UnitSelected AndAlso game.EditObj.UnitSelected <> game.EditObj.OrderUnit AndAlso game.Data.Round > 0 And game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then
+                                If game.EditObj.UnitSelected > -1 AndAlso game.EditObj.OrderTarget <> game.EditObj.UnitSelected AndAlso game.EditObj.UnitSelected <> game.EditObj.OrderUnit AndAlso game.Data.Round > 0 AndAlso game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then
                                     game.EditObj.OrderTarget = game.EditObj.UnitSelected
                                     ReturnObj.AddCommand(4, 30)
                                 End If
@@ -649,7 +649,7 @@ Public Class MapWindowClass
                                         ReturnObj.AddCommand(4, 18)
                                     ElseIf game.EditObj.OrderType = 9 Then
                                         ' Same target rule as in the b = 2 case above.
-                                        If game.EditObj.UnitSelected > -1 AndAlso game.EditObj.OrderTarget <> game.EditObj.UnitSelected AndAlso game.EditObj.UnitSelected <> game.EditObj.OrderUnit AndAlso game.Data.Round > 0 And game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then
+                                        If game.EditObj.UnitSelected > -1 AndAlso game.EditObj.OrderTarget <> game.EditObj.UnitSelected AndAlso game.EditObj.UnitSelected <> game.EditObj.OrderUnit AndAlso game.Data.Round > 0 AndAlso game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then
                                             game.EditObj.OrderTarget = game.EditObj.UnitSelected
                                             ReturnObj.AddCommand(4, 30)
                                         End If
@@ -994,7 +994,7 @@ Public Class MapWindowClass
         Dim e As String
         Dim regimeofhex As Integer
         If game.Data.HexObj(game.SelectX, game.SelectY).Regime = -1 Then
-            d = CStr(Val(InputBox("Give People # for town...", "Advanced Tactics")))
+            d = InputBox("Give People # for town...", "Advanced Tactics")
             If d = "" Then Return -1
             peep = CInt(Val(d))
             'checking people #

@@ -52,7 +52,12 @@ Public Class OrderPanelTests
         Dim w As New TransferWindowClass(game, Nothing, 0, 0)
         Assert.Equal(9, game.EditObj.OrderType)
         Assert.Equal(0, game.EditObj.OrderUnit)
-        game.EditObj.OrderTarget = 1
+        ' The target is picked on the map; a click on an empty hex picks none.
+        Dim map As New MapWindowClass(game, 265, 220)
+        map.HandleMouseClick(5 * 53 + 32, 5 * 48 + 48, 1)
+        Assert.Equal(-1, game.EditObj.OrderTarget)
+        map.HandleMouseClick(3 * 53 + 32, 2 * 48 + 48, 1)
+        Assert.Equal(1, game.EditObj.OrderTarget)
         w.DoRefresh()
         w.HandleMouseClick(400, 24, 1)
         w.HandleMouseClick(800, 40, 1)

@@ -61,7 +61,7 @@ Public Class NumberSliderSubPartClass2
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
 
         If Not IsNothing(backbitmap) Then
-            DrawSimplePart2(g, backbitmap, New Rectangle(bx, by, Width, 22), New Rectangle(0, 0, Width, 40))
+            DrawSimplePart2(g, backbitmap, New Rectangle(bx, by, Width, 40), New Rectangle(0, 0, Width, 40))
         End If
 
         DrawBlock(g, 0, 0, Width, 20, 0, 0, 0, 88)
@@ -91,6 +91,7 @@ Public Class NumberSliderSubPartClass2
 
         DrawText(g, prefix + Str(curval) + suffix, OwnFont, 2, 4)
 
+        g.Dispose()
         Return OwnBitmap
     End Function
 

@@ -39,7 +39,7 @@ Public Class PlayScreenClass
             ' pixel gap above the bottom panel. The info strip is 20 high at ScreenHeight-265,
             ' with the map above it. The side panel is 220 wide on the right and reaches down to
             ' the order bar.
-            WDown = AddWindow(New ProdWindowClass(tgame, OwnBackground, OffSetX, game.ScreenHeight - 200, tgame.EditObj.TempProdList1, tgame.EditObj.TempProdList2), OffSetX, game.ScreenHeight - 200, 1000, 200)
+            WDown = AddWindow(New ProdWindowClass(tgame, OwnBackground, OffSetX, game.ScreenHeight - 200, tgame.EditObj.TempProdList1, tgame.EditObj.TempProdList2), OffSetX, game.ScreenHeight - 200, 1024, 200)
 
             If game.EditObj.ProdFlap = True Then
                 ' The production flap takes the full width, so no side panel is created in this

@@ -59,12 +59,14 @@ Public Class ScreenClass
         Else
             DrawMod.DrawScaled(g, BitmapStore.GetBitmap(backgroundsprite), 0, 0, Game.ScreenWidth, Game.ScreenHeight)
         End If
+        g.Dispose()
 
         ' OwnBitmap is the composite that Paint returns, starting as a copy of the background.
         OwnBitmap = New System.Drawing.Bitmap(Game.ScreenWidth, Game.ScreenHeight, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
         OwnBitmap.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
         g = System.Drawing.Graphics.FromImage(OwnBitmap)
         DrawMod.DrawSimple(g, OwnBackground, 0, 0)
+        g.Dispose()
 
         WindowCounter = -1
         WindowIDCounter = 0
@@ -138,6 +140,7 @@ Public Class ScreenClass
         Else
             DrawMod.DrawSimple(g, BitmapStore.GetBitmap(Game.SYSTEM2), Game.ScreenWidth - 28, 1)
         End If
+        g.Dispose()
         g = Nothing
         Return OwnBitmap
     End Function
@@ -199,7 +202,9 @@ Public Class ScreenClass
         ' The area is erased while idOK still points at this window's rectangle, before the
         ' entries are shifted down.
         DrawMod.DrawSimplePart(g, OwnBackground, New Rectangle(WindowX(idOK), WindowY(idOK), WindowW(idOK), WindowH(idOK)))
+        g.Dispose()
         WindowList(idOK).dispose()
+        If LastOverlayWindow = id Then LastOverlayWindow = 0
         ' Shifting down, rather than swapping in the last entry, keeps the paint order of the
         ' remaining windows.
         If idOK < WindowCounter Then

@@ -116,9 +116,9 @@ Public Class TextAreaClass
 
                         strw = g.MeasureString(sofar + Left(tText, i - 1), OwnFont)
                         ' Rows are limited to Width - 40, leaving room for the scroll bar. If the
-                        ' text before the break does not fit, tText is left untouched so that text
-                        ' starts the next row.
-                        If Not (strw.Width > Width - 40) Then
+                        ' text before the break does not fit after earlier words, tText is left
+                        ' untouched so that text starts the next row.
+                        If Not (strw.Width > Width - 40) OrElse Len(sofar) = 0 Then
                             sofar = sofar + Left(tText, i - 1)
                         Else
                             nextlen = 1
@@ -304,7 +304,7 @@ Public Class TextAreaClass
                 ' least 4.
                 If pixs < 20 Then pixs = 20
                 If pixc + 2 + pixs > ItemSize * (ListSize + 1) Then
-                    pixc = pixc - ((ItemSize * (ListSize + 1)) - (pixc + 2 + pixs))
+                    pixc = pixc + ((ItemSize * (ListSize + 1)) - (pixc + 2 + pixs))
                     If 0 > pixc Then pixc = 0
                 End If
 
@@ -325,6 +325,7 @@ Public Class TextAreaClass
         End If
 
 
+        g.Dispose()
         Return OwnBitmap
 
     End Function
@@ -379,6 +380,7 @@ Public Class TextAreaClass
             End If
         End If
 
+        Return -1
 
     End Function
 

@@ -144,7 +144,8 @@ Public Class TurnTests
     <Fact>
     Public Sub MessagesShowOneAtATimeThenTheQueueEmpties()
         Dim game As GameClass = TwoRegimes()
-        game.EventRelatedObj.ExecMessage(0, -1, 0, 0, "First")
+        ' A word wider than the text area, right before a line break, still ends its row.
+        game.EventRelatedObj.ExecMessage(0, -1, 0, 0, New String("W"c, 120) & vbCrLf & "First")
         game.EventRelatedObj.ExecMessage(0, -1, 0, 0, "Second")
         Dim screen As New EventScreenClass(game, Nothing)
         Assert.Equal(0, screen.HandleMouseClick(640, 825, 1).NewScreen)

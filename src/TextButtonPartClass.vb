@@ -80,6 +80,7 @@ Public Class TextButtonPartClass
         End If
 
 
+        g.Dispose()
         Return (OwnBitmap)
     End Function
 
@@ -138,6 +139,7 @@ Public Class TextButtonPartClass
         y = CInt((height - tsize.Height) / 2)
         DrawMod.DrawTextColoured(g, buttext, ourfont, x, y, System.Drawing.Color.White)
 
+        g.Dispose()
         Return OwnBitmap
     End Function
 End Class

@@ -52,6 +52,7 @@ Public Class CombatResultWindowClass
             End If
         End With
         OkId = AddSubPart(New TextButtonPartClass("OK", 100, "", OwnBitmap, 462, 660), 462, 660, 100, 35, 1)
+        g.Dispose()
     End Sub
 
     Private Function RegimeName(ByVal reg As Integer) As String

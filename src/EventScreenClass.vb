@@ -42,6 +42,7 @@ Public Class EventMessageWindowClass
         AddSubPart(New TextAreaClass(game, 660, 13, New Font("Times New Roman", 15, FontStyle.Regular, GraphicsUnit.Pixel), "", True, game.Data.RegimeObj(reg).MessString(MessNr), Color.White, 0, 16, OwnBitmap, 182, ty), 182, ty, 660, 256, 0)
         If MessNr < game.Data.RegimeObj(reg).MessCounter Then t = "Next"
         OkId = AddSubPart(New TextButtonPartClass(t, 100, "", OwnBitmap, 462, 680), 462, 680, 100, 35, 1)
+        g.Dispose()
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass

@@ -15,6 +15,7 @@ Public Class LoadedScenarioWindowClass
         StartId = AddSubPart(New TextButtonPartClass("Start", 250, "", OwnBitmap, 85, 680, False, False), 85, 680, 250, 35, 1)
         EditId = AddSubPart(New TextButtonPartClass("Edit", 250, "", OwnBitmap, 385, 680, False, False), 385, 680, 250, 35, 1)
         BackId = AddSubPart(New TextButtonPartClass("Back", 250, "", OwnBitmap, 685, 680, False, False), 685, 680, 250, 35, 1)
+        g.Dispose()
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass

@@ -18,6 +18,7 @@ Public Class RandomScenarioWindowClass
         HeightId = AddSubPart(New NumberSliderSubPartClass2(game, "Height ", " hexes", 400, 10, 200, MapH, False, 1, OwnBitmap, 535, 610), 535, 610, 400, 40, 0)
         CreateId = AddSubPart(New TextButtonPartClass("Create", 250, "", OwnBitmap, 85, 680, False, False), 85, 680, 250, 35, 1)
         BackId = AddSubPart(New TextButtonPartClass("Back", 250, "", OwnBitmap, 685, 680, False, False), 685, 680, 250, 35, 1)
+        g.Dispose()
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass

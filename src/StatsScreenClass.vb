@@ -55,6 +55,7 @@ Public Class StatsWindowClass
         Next
         AddSubPart(New ListSubPartClass(l, 34, 860, -1, game, True, "  ROUND   KILLS     LOSSES    PRODUCED  EXTRA 1   EXTRA 2   EXTRA 3", False, False, 0, False, 50, True, OwnBitmap, 82, 100), 82, 100, 860, 592, 0)
         BackId = AddSubPart(New TextButtonPartClass("Back", 100, "", OwnBitmap, 462, 690), 462, 690, 100, 35, 1)
+        g.Dispose()
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass

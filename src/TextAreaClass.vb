@@ -193,6 +193,7 @@ Public Class TextAreaClass
 
         Loop
 
+        g.Dispose()
         ListSize = trows
         ListSelect = -1
         TopItem = tTop

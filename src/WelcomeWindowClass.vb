@@ -228,6 +228,7 @@ Public Class WelcomeWindowClass
         End If
 
 
+        gv.Dispose()
     End Sub
 
     'Timer proc

@@ -23,58 +23,58 @@ Public Class CombatAnalysis
 		game = tgame
 	End Sub
 	Public Sub analyse(ByVal attlog As Boolean, ByVal deflog As Boolean)
-		Dim i, ureg, areg, wart, pnr, uroof, uattacker, usftype As Integer
+		Dim i, ureg, areg, ugroup, pnr, ulistnr, uattacker, usftype As Integer
 		Dim msg As String
 		areg = game.TempCombat.AttackerRegime
 		ureg = game.TempCombat.DefenderRegime
 		Dim j As Integer
 		For j = 0 To game.TempCombat.ICounter
 			pnr = game.TempCombat.IList(j).IAttacker
-			uroof = game.TempCombat.IList(j).IUlistNr
+			ulistnr = game.TempCombat.IList(j).IUlistNr
 			usftype = game.TempCombat.IList(j).ISFType
-			wart = game.Data.SFTypeObj(usftype).UnitGroup
+			ugroup = game.Data.SFTypeObj(usftype).UnitGroup
 			' Branch order sets precedence: a killed entry is counted as killed only, even if its
 			' retreat flags are also set.
 			If game.TempCombat.IList(j).IKilled > 0 Then
-				stats(pnr, wart, 4) += 1
+				stats(pnr, ugroup, 4) += 1
 				stats(pnr, 40, 4) += 1
-				stats(pnr, wart, 7) += 1
-				ustats(uroof, wart, 4) += 1
-				ustats(uroof, 40, 4) += 1
-				ustats(uroof, wart, 7) += 1
+				stats(pnr, ugroup, 7) += 1
+				ustats(ulistnr, ugroup, 4) += 1
+				ustats(ulistnr, 40, 4) += 1
+				ustats(ulistnr, ugroup, 7) += 1
 			ElseIf game.TempCombat.IList(j).IRetreated = 1 Then
-				stats(pnr, wart, 1) += 1
+				stats(pnr, ugroup, 1) += 1
 				stats(pnr, 40, 1) += 1
-				stats(pnr, wart, 7) += 1
-				ustats(uroof, wart, 1) += 1
-				ustats(uroof, 40, 1) += 1
-				ustats(uroof, wart, 7) += 1
+				stats(pnr, ugroup, 7) += 1
+				ustats(ulistnr, ugroup, 1) += 1
+				ustats(ulistnr, 40, 1) += 1
+				ustats(ulistnr, ugroup, 7) += 1
 			ElseIf game.TempCombat.IList(j).IRetreat > 0 And game.TempCombat.IList(j).IRetreated = 0 Then
-				stats(pnr, wart, 5) += 1
+				stats(pnr, ugroup, 5) += 1
 				stats(pnr, 40, 5) += 1
-				stats(pnr, wart, 7) += 1
-				ustats(uroof, wart, 5) += 1
-				ustats(uroof, 40, 5) += 1
-				ustats(uroof, wart, 7) += 1
+				stats(pnr, ugroup, 7) += 1
+				ustats(ulistnr, ugroup, 5) += 1
+				ustats(ulistnr, 40, 5) += 1
+				ustats(ulistnr, ugroup, 7) += 1
 			Else
 				'Unknown, but have to add something
-				stats(pnr, wart, 6) += 1
+				stats(pnr, ugroup, 6) += 1
 				stats(pnr, 40, 6) += 1
-				stats(pnr, wart, 7) += 1
-				ustats(uroof, wart, 6) += 1
-				ustats(uroof, 40, 6) += 1
-				ustats(uroof, wart, 7) += 1
+				stats(pnr, ugroup, 7) += 1
+				ustats(ulistnr, ugroup, 6) += 1
+				ustats(ulistnr, 40, 6) += 1
+				ustats(ulistnr, ugroup, 7) += 1
 			End If
 			' Breakthrough is tallied on top of the branches above; an entry with no kill, retreat
 			' or retreated flag also lands in the unknown branch, so it adds 2 to column 7 for its
 			' group.
 			If game.TempCombat.IList(j).IBreakTrough > 0 And game.TempCombat.IList(j).IRetreated = 0 And game.TempCombat.IList(j).IKilled = 0 And game.TempCombat.IList(j).IRetreat = 0 Then
-				stats(pnr, wart, 0) += 1
+				stats(pnr, ugroup, 0) += 1
 				stats(pnr, 40, 0) += 1
-				stats(pnr, wart, 7) += 1
-				ustats(uroof, wart, 0) += 1
-				ustats(uroof, 40, 0) += 1
-				ustats(uroof, wart, 7) += 1
+				stats(pnr, ugroup, 7) += 1
+				ustats(ulistnr, ugroup, 0) += 1
+				ustats(ulistnr, 40, 0) += 1
+				ustats(ulistnr, ugroup, 7) += 1
 			End If
         Next j
 		Dim k As Integer

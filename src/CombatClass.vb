@@ -516,7 +516,7 @@ Public Class CombatClass
         Dim r As Integer
         Dim sffinal As Integer
         Dim trycounter As Integer
-        Dim tryando As Integer
+        Dim startnr As Integer
 
         If ICounter < 0 Then Exit Sub
 
@@ -530,11 +530,11 @@ Public Class CombatClass
         sffinal = -1
         trycounter = 0
         ' The first pass starts at a random index of at least 1; later passes start at 0.
-        tryando = (Rnd() * (ICounter)) + 1
+        startnr = (Rnd() * (ICounter)) + 1
 
         While sffinal = -1
             trycounter += 1
-            For c = tryando To ICounter
+            For c = startnr To ICounter
                 If IList(c).AttackCount > 0 Then
                     r = IList(c).ISFType
                     If game.Data.SFTypeObj(r).PowerPts > Rnd() * sumpow Then
@@ -543,7 +543,7 @@ Public Class CombatClass
                     End If
                 End If
             Next c
-            tryando = 0
+            startnr = 0
             If trycounter > 999 Then
                 sffinal = -2
             End If
@@ -557,18 +557,18 @@ Public Class CombatClass
 
             sffinal = -1
             trycounter = 0
-            tryando = (Rnd() * (ICounter)) + 1
+            startnr = (Rnd() * (ICounter)) + 1
 
             While sffinal = -1
                 trycounter += 1
-                For c = tryando To ICounter
+                For c = startnr To ICounter
                     r = IList(c).ISFType
                     If game.Data.SFTypeObj(r).PowerPts > Rnd() * sumpow Then
                         sffinal = r
                         Exit For
                     End If
                 Next c
-                tryando = 0
+                startnr = 0
                 If trycounter > 999 Then
                     sffinal = -2
                 End If
@@ -1390,7 +1390,7 @@ Public Class CombatClass
         Dim stepdone As Integer
         Dim attval As Integer
 
-        Dim eninumber As Integer
+        Dim canattack As Integer
         Dim counter As Integer
         Dim ownunitgroup As Integer
         Dim tattackcount As Integer
@@ -1470,16 +1470,16 @@ Public Class CombatClass
             tattackcount += 1
             AddDetail("Attack SubRound = " & Str(tattackcount + 1))
             For c = 0 To ICounter
-                eninumber = 1
+                canattack = 1
                 counter = 0
-                While eninumber = 1
+                While canattack = 1
                     If IList(c).AttackCount < game.Data.SFTypeObj(IList(c).ISFType).Attacks Then
-                        eninumber = 1
+                        canattack = 1
                     Else
-                        eninumber = 0
+                        canattack = 0
                     End If
-                    If IList(c).AttackCount <> tattackcount Then eninumber = 0
-                    If eninumber = 1 Then
+                    If IList(c).AttackCount <> tattackcount Then canattack = 0
+                    If canattack = 1 Then
                         If TestAttack(c) = True Then 'TO ATTACK A TARGET
                             finalenemy = FindOpponent(c)
                             If finalenemy > -1 Then 'YES ATTACK IT
@@ -1528,7 +1528,7 @@ Public Class CombatClass
                                     End If
                                 End If
 
-                                eninumber = 1
+                                canattack = 1
                                 stepdone = 1
                                 ' counter is reset for each individual in each sub-round, and at
                                 ' most one attack happens there. IBattleRounds therefore grows by
@@ -1583,11 +1583,11 @@ Public Class CombatClass
                                     End If
                                 End If
 
-                                eninumber = 0
+                                canattack = 0
 
                             End If
                         Else
-                            eninumber = 0
+                            canattack = 0
                         End If
                     End If
                 End While
@@ -2208,7 +2208,7 @@ Public Class CombatClass
         Dim probmod As Integer
         Dim mortot As Integer
         Dim totalmor As Integer
-        Dim thing1 As Integer
+        Dim isout As Integer
         Dim retreat As Integer
         Dim bigstring As String
 
@@ -2251,17 +2251,17 @@ Public Class CombatClass
                         For c = 0 To ICounter
                             If IList(c).IUnr = UList(u).UNr Then
 
-                                thing1 = 0
+                                isout = 0
                                 If IList(c).IRetreated > 0 Then
-                                    thing1 = 1
+                                    isout = 1
                                 End If
                                 If IList(c).IRetreat > 0 Then
-                                    thing1 = 1
+                                    isout = 1
                                 End If
                                 If IList(c).IKilled > 0 Then
-                                    thing1 = 1
+                                    isout = 1
                                 End If
-                                If thing1 = 0 Then
+                                If isout = 0 Then
                                     mortot += game.Data.SFTypeObj(IList(c).ISFType).PowerPts
                                 End If
                                 totalmor += game.Data.SFTypeObj(IList(c).ISFType).PowerPts
@@ -2325,7 +2325,7 @@ Public Class CombatClass
         Dim probmod As Integer
         Dim mortot As Integer
         Dim totalmor As Integer
-        Dim thing1 As Integer
+        Dim isout As Integer
         Dim retreat As Integer
         Dim retreatornot As Integer
         Dim bigstring As String
@@ -2363,17 +2363,17 @@ Public Class CombatClass
                     For c = 0 To ICounter
                         If IList(c).IUnr = UList(u).UNr Then
 
-                            thing1 = 0
+                            isout = 0
                             If IList(c).IRetreated > 0 Then
-                                thing1 = 1
+                                isout = 1
                             End If
                             If IList(c).IRetreat > 0 Then
-                                thing1 = 1
+                                isout = 1
                             End If
                             If IList(c).IKilled > 0 Then
-                                thing1 = 1
+                                isout = 1
                             End If
-                            If thing1 = 0 Then
+                            If isout = 0 Then
                                 mortot += game.Data.SFTypeObj(IList(c).ISFType).PowerPts
                             End If
                             totalmor += game.Data.SFTypeObj(IList(c).ISFType).PowerPts
@@ -2445,7 +2445,7 @@ Public Class CombatClass
     Public Sub FillEditObjHisLoss()
         Dim c As Integer
         Dim thecounter As Integer
-        Dim biggy As Integer
+        Dim lossnr As Integer
 
         game.EditObj.HisLossCounter = -1
         ReDim game.EditObj.HisLossAttacker(0)
@@ -2458,12 +2458,12 @@ Public Class CombatClass
         For c = 0 To ICounter
             thecounter = -1
             If game.EditObj.HisLossCounter > -1 Then
-                For biggy = 0 To game.EditObj.HisLossCounter
-                    If game.EditObj.HisLossAttacker(biggy) = IList(c).IAttacker And game.EditObj.HisLossSFType(biggy) = IList(c).ISFType Then
-                        thecounter = biggy
+                For lossnr = 0 To game.EditObj.HisLossCounter
+                    If game.EditObj.HisLossAttacker(lossnr) = IList(c).IAttacker And game.EditObj.HisLossSFType(lossnr) = IList(c).ISFType Then
+                        thecounter = lossnr
                         Exit For
                     End If
-                Next biggy
+                Next lossnr
             End If
             If thecounter = -1 Then
 
@@ -2500,7 +2500,7 @@ Public Class CombatClass
         Dim totalcargo As Integer
         Dim fraction As Single
         Dim hexw As Integer
-        Dim potency As Integer
+        Dim supplygiven As Integer
 
         temploc = game.Data.HexObj(TargetX, TargetY).Location
 
@@ -2671,27 +2671,27 @@ Public Class CombatClass
             'calc supply points
 
             fraction = ReconPoints / game.EditObj.AirSupplyCarry
-            potency = Int(fraction * game.EditObj.AirSupplyPts)
+            supplygiven = Int(fraction * game.EditObj.AirSupplyPts)
 
             If game.Data.HexObj(game.EditObj.TargetX, game.EditObj.TargetY).Location > -1 Then
                 'airfield/port bonus.. only up to > 1 no penalitys
                 hexw = game.Data.HexObj(game.EditObj.TargetX, game.EditObj.TargetY).Location
 
                 If game.Data.LocTypeObj(game.Data.LocObj(hexw).Type).IsAirfield Then
-                    potency *= (0.5 + (0.5 * (game.Data.LocObj(hexw).StructuralPts / game.Data.LocTypeObj(game.Data.LocObj(hexw).Type).StructuralPts)))
+                    supplygiven *= (0.5 + (0.5 * (game.Data.LocObj(hexw).StructuralPts / game.Data.LocTypeObj(game.Data.LocObj(hexw).Type).StructuralPts)))
                 Else
-                    potency *= 0.5
+                    supplygiven *= 0.5
                 End If
 
             Else
-                potency *= 0.5
+                supplygiven *= 0.5
             End If
 
-            game.EditObj.CombatOneSentence = "Executed air supply mission. Delivered:  " & Trim(Str(potency)) & " supply points of " & Trim(Str(game.EditObj.AirSupplyPts))
+            game.EditObj.CombatOneSentence = "Executed air supply mission. Delivered:  " & Trim(Str(supplygiven)) & " supply points of " & Trim(Str(game.EditObj.AirSupplyPts))
 
             game.Data.UnitObj(game.EditObj.AirSupplyHq).Supply -= game.EditObj.AirSupplyPts
 
-            game.HandyFunctionsObj.DisperseAirSupply(game.EditObj.TargetX, game.EditObj.TargetY, potency)
+            game.HandyFunctionsObj.DisperseAirSupply(game.EditObj.TargetX, game.EditObj.TargetY, supplygiven)
         End If
 
         If (attcount = 0 Or defcount = 0) And CombatType = AIRLIFT Then
@@ -4220,16 +4220,16 @@ Public Class CombatClass
         Dim c As Integer
         Dim tempc As Integer
         Dim tries As Integer
-        Dim tempopw As Integer
+        Dim bestscore As Integer
         Dim tempval As Integer
-        Dim furryunit As Integer
+        Dim targetgroup As Integer
 
         maxtries = game.Data.SFTypeObj(IList(inr).ISFType).FavTargetTries 'Increase to make the AI more effective
 
         'The AI selects it's target monsters the ones with the highest odds in victory
 
         val = -1
-        tempopw = 0
+        bestscore = 0
 
         ' Defenders in artillery combat only fire back when RuleVar(142) is at least 1.
         If CombatType = 3 Or CombatType = 4 Then
@@ -4261,12 +4261,12 @@ Public Class CombatClass
 
             If TestTarget(inr, c) = True Then
 
-                furryunit = game.Data.SFTypeObj(IList(c).ISFType).UnitGroup
+                targetgroup = game.Data.SFTypeObj(IList(c).ISFType).UnitGroup
 
                 If CombatType = 3 Or CombatType = 4 Then
-                    tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(furryunit)
+                    tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(targetgroup)
                 Else
-                    tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(furryunit)
+                    tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(targetgroup)
                 End If
 
                 ' Same-theater targets that broke through are worth double; in the air only
@@ -4292,12 +4292,12 @@ Public Class CombatClass
                     tempval = -1
                 End If
 
-                ' tempopw starts at 0 and only a strictly higher score replaces the choice. A
+                ' bestscore starts at 0 and only a strictly higher score replaces the choice. A
                 ' target scoring 0, or the -1 given to non-air targets in pure air missions, is
                 ' therefore never picked. If nothing scores above 0 the result is -1 and the
                 ' individual does not attack.
-                If tempval > tempopw Then
-                    tempopw = tempval
+                If tempval > bestscore Then
+                    bestscore = tempval
                     val = c
                 End If
 
@@ -4318,12 +4318,12 @@ Public Class CombatClass
 
                 If TestTarget(inr, tempc) = True Then
 
-                    furryunit = game.Data.SFTypeObj(IList(tempc).ISFType).UnitGroup
+                    targetgroup = game.Data.SFTypeObj(IList(tempc).ISFType).UnitGroup
 
                     If CombatType = 3 Or CombatType = 4 Then
-                        tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(furryunit)
+                        tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(targetgroup)
                     Else
-                        tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(furryunit)
+                        tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(targetgroup)
                     End If
 
                     tries += 1
@@ -4332,8 +4332,8 @@ Public Class CombatClass
                         tempval = -1
                     End If
 
-                    If tempval > tempopw Then
-                        tempopw = tempval
+                    If tempval > bestscore Then
+                        bestscore = tempval
                         val = tempc
                     End If
 
@@ -4412,7 +4412,7 @@ Public Class CombatClass
     Public Function TestTarget(ByVal attnr As Integer, ByVal defnr As Integer) As Boolean
 
         Dim attval As Integer
-        Dim furry As Integer
+        Dim targetgroup As Integer
         Dim dx As Integer
         Dim dy As Integer
         Dim x As Integer
@@ -4456,8 +4456,8 @@ Public Class CombatClass
         End If
 
         If CombatType = 3 Or CombatType = 4 Then
-            furry = game.Data.SFTypeObj(IList(defnr).ISFType).UnitGroup
-            attval = game.Data.SFTypeObj(IList(attnr).ISFType).AttackArt(furry)
+            targetgroup = game.Data.SFTypeObj(IList(defnr).ISFType).UnitGroup
+            attval = game.Data.SFTypeObj(IList(attnr).ISFType).AttackArt(targetgroup)
             If attval = 0 Then
                 TestTarget = False
                 Exit Function
@@ -4618,7 +4618,7 @@ Public Class CombatClass
     Public Sub AddBiggy(ByVal s As String)
         If game.EditObj.PrefCombatLog = False Then Exit Sub
 
-        'the difference between add detail and add biggy is that addbiggy categorises
+        'the difference between add detail and add lossnr is that addbiggy categorises
         'events in this combat.. something that happens and that should be
         'announced to the player. For example whether an individual took part in battle
         'becomes part of the detail if it doesn't do anything, but whether it is forced

@@ -526,7 +526,7 @@ Public Class EventRelatedClass
     ''' with the given area code. Units of any regime in those hexes count.
     ''' </summary>
     Public Function CheckUnitsFrom(ByVal areaslot As Integer, ByVal areacode As Integer, ByVal regnr As Integer, ByVal notpplnr As Integer) As Integer
-        Dim mval, ix, iy, iu, isf, ittype, tval As Integer
+        Dim mval, ix, iy, iu, isf, iunr, tval As Integer
 
 
         tval = 0
@@ -536,9 +536,9 @@ Public Class EventRelatedClass
                 If game.Data.HexObj(ix, iy).Regime = regnr Then
                     If game.Data.HexObj(ix, iy).AreaCode(areaslot) = areacode Then
                         For iu = 0 To game.Data.HexObj(ix, iy).UnitCounter
-                            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
-                            For isf = 0 To game.Data.UnitObj(ittype).SFCount
-                                mval = game.Data.UnitObj(ittype).SFList(isf)
+                            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
+                            For isf = 0 To game.Data.UnitObj(iunr).SFCount
+                                mval = game.Data.UnitObj(iunr).SFList(isf)
                                 If game.Data.SFObj(mval).People = notpplnr Then
                                     tval = tval + game.Data.SFTypeObj(game.Data.SFObj(mval).Type).PowerPts * game.Data.SFObj(mval).Qty
                                 End If
@@ -847,7 +847,7 @@ Public Class EventRelatedClass
     ''' Sums troop quantity of sftype in the area; regime -1 counts every regime.
     ''' </summary>
     Public Function Checksftypeinarea(ByVal areaslot As Integer, ByVal areacode As Integer, ByVal sftype As Integer, ByVal regime As Integer) As Integer
-        Dim mval, ix, iy, iu, isf, ittype, tval As Integer
+        Dim mval, ix, iy, iu, isf, iunr, tval As Integer
 
         tval = 0
         For ix = 0 To game.Data.MapWidth
@@ -855,10 +855,10 @@ Public Class EventRelatedClass
 
                 If game.Data.HexObj(ix, iy).AreaCode(areaslot) = areacode Then
                     For iu = 0 To game.Data.HexObj(ix, iy).UnitCounter
-                        ittype = game.Data.HexObj(ix, iy).UnitList(iu)
-                        If game.Data.UnitObj(ittype).Regime = regime Or regime = -1 Then
-                            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                                mval = game.Data.UnitObj(ittype).SFList(isf)
+                        iunr = game.Data.HexObj(ix, iy).UnitList(iu)
+                        If game.Data.UnitObj(iunr).Regime = regime Or regime = -1 Then
+                            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                                mval = game.Data.UnitObj(iunr).SFList(isf)
                                 If game.Data.SFObj(mval).Type = sftype Then
                                     tval = tval + game.Data.SFObj(mval).Qty
                                 End If
@@ -873,7 +873,7 @@ Public Class EventRelatedClass
         Return tval
     End Function
     Public Function Checkpowerpointsinarea(ByVal areaslot As Integer, ByVal areacode As Integer, ByVal regime As Integer, ByVal val4 As Integer) As Integer
-        Dim ix, iy, iu, ittype, tval As Integer
+        Dim ix, iy, iu, iunr, tval As Integer
 
         tval = 0
         For ix = 0 To game.Data.MapWidth
@@ -881,9 +881,9 @@ Public Class EventRelatedClass
 
                 If game.Data.HexObj(ix, iy).AreaCode(areaslot) = areacode Then
                     For iu = 0 To game.Data.HexObj(ix, iy).UnitCounter
-                        ittype = game.Data.HexObj(ix, iy).UnitList(iu)
-                        If game.Data.UnitObj(ittype).Regime = regime Or regime = -1 Then
-                            tval = tval + game.HandyFunctionsObj.GetPowerPtsAbsolute(ittype, False, True)
+                        iunr = game.Data.HexObj(ix, iy).UnitList(iu)
+                        If game.Data.UnitObj(iunr).Regime = regime Or regime = -1 Then
+                            tval = tval + game.HandyFunctionsObj.GetPowerPtsAbsolute(iunr, False, True)
                         End If
                     Next iu
                 End If
@@ -897,7 +897,7 @@ Public Class EventRelatedClass
     ''' "any". An off-map hex gives 0.
     ''' </summary>
     Public Function Checksftypeinxy(ByVal x As Integer, ByVal y As Integer, ByVal sftype As Integer, ByVal regime As Integer) As Integer
-        Dim mval, ix, iy, iu, isf, ittype, tval As Integer
+        Dim mval, ix, iy, iu, isf, iunr, tval As Integer
 
         tval = 0
         For ix = 0 To game.Data.MapWidth
@@ -905,10 +905,10 @@ Public Class EventRelatedClass
 
                 If ix = x And iy = y Then
                     For iu = 0 To game.Data.HexObj(ix, iy).UnitCounter
-                        ittype = game.Data.HexObj(ix, iy).UnitList(iu)
-                        If game.Data.UnitObj(ittype).Regime = regime Or regime = -1 Then
-                            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                                mval = game.Data.UnitObj(ittype).SFList(isf)
+                        iunr = game.Data.HexObj(ix, iy).UnitList(iu)
+                        If game.Data.UnitObj(iunr).Regime = regime Or regime = -1 Then
+                            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                                mval = game.Data.UnitObj(iunr).SFList(isf)
                                 If game.Data.SFObj(mval).Type = sftype Or sftype = -1 Then
                                     tval = tval + 1
                                 End If
@@ -2566,17 +2566,17 @@ Public Class EventRelatedClass
 
     End Sub
     Sub ExecRemoveTroops(ByVal ix As Integer, ByVal iy As Integer, ByVal sftypegroup As Integer, ByVal percentage As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft, tc As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft, tc As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
         Dim [rem] As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2601,15 +2601,15 @@ Public Class EventRelatedClass
                 End If
 
                 If [rem] > 0 Then
-                    game.HandyFunctionsObj.RemoveTroops(ittype, sft, ppl, [rem])
+                    game.HandyFunctionsObj.RemoveTroops(iunr, sft, ppl, [rem])
                 End If
 
             Next isf
 
 
-            If game.Data.UnitObj(ittype).SFCount = -1 Then
-                game.Data.HexObj(ix, iy).RemoveUnitFromList(ittype)
-                game.Data.RemoveUnit(ittype, Nothing)
+            If game.Data.UnitObj(iunr).SFCount = -1 Then
+                game.Data.HexObj(ix, iy).RemoveUnitFromList(iunr)
+                game.Data.RemoveUnit(iunr, Nothing)
             End If
         Next iu
 
@@ -2618,10 +2618,10 @@ Public Class EventRelatedClass
 
             If game.Data.UnitObj(iu).PreDef = -1 And game.Data.UnitObj(iu).X = -1 Then
                 If game.Data.UnitObj(game.Data.UnitObj(iu).OnBoard).X = ix And game.Data.UnitObj(game.Data.UnitObj(iu).OnBoard).Y = iy Then
-                    ittype = iu
+                    iunr = iu
                     tsftypqty = New SimpleList
-                    For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                        mval = game.Data.UnitObj(ittype).SFList(isf)
+                    For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                        mval = game.Data.UnitObj(iunr).SFList(isf)
                         iq = iq + 1 'ATception
                         sft = game.Data.SFObj(mval).Type
                         ppl = game.Data.SFObj(mval).People
@@ -2643,7 +2643,7 @@ Public Class EventRelatedClass
                         End If
 
                         If [rem] > 0 Then
-                            game.HandyFunctionsObj.RemoveTroops(ittype, sft, ppl, [rem])
+                            game.HandyFunctionsObj.RemoveTroops(iunr, sft, ppl, [rem])
                         End If
 
                     Next isf
@@ -2656,17 +2656,17 @@ Public Class EventRelatedClass
     End Sub
 
     Sub ExecRemoveTroopsByPeople(ByVal ix As Integer, ByVal iy As Integer, ByVal ppl2 As Integer, ByVal percentage As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft, tc As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft, tc As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
         Dim [rem] As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2687,33 +2687,33 @@ Public Class EventRelatedClass
                         End If
                     Next tc
                     If [rem] > 0 Then
-                        game.HandyFunctionsObj.RemoveTroops(ittype, sft, ppl, [rem])
+                        game.HandyFunctionsObj.RemoveTroops(iunr, sft, ppl, [rem])
                     End If
                 End If
 
             Next isf
 
 
-            If game.Data.UnitObj(ittype).SFCount = -1 Then
-                game.Data.HexObj(ix, iy).RemoveUnitFromList(ittype)
-                game.Data.RemoveUnit(ittype, Nothing)
+            If game.Data.UnitObj(iunr).SFCount = -1 Then
+                game.Data.HexObj(ix, iy).RemoveUnitFromList(iunr)
+                game.Data.RemoveUnit(iunr, Nothing)
             End If
         Next iu
 
     End Sub
 
     Sub ExecRemoveTroopsByLowMorale(ByVal ix As Integer, ByVal iy As Integer, ByVal mor2 As Integer, ByVal percentage As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft, tc As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft, tc As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
         Dim [rem] As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2733,7 +2733,7 @@ Public Class EventRelatedClass
                         End If
                     Next tc
                     If [rem] > 0 Then
-                        game.HandyFunctionsObj.RemoveTroops(ittype, sft, ppl, [rem])
+                        game.HandyFunctionsObj.RemoveTroops(iunr, sft, ppl, [rem])
                     End If
                 End If
 
@@ -2741,9 +2741,9 @@ Public Class EventRelatedClass
             Next isf
 
 
-            If game.Data.UnitObj(ittype).SFCount = -1 Then
-                game.Data.HexObj(ix, iy).RemoveUnitFromList(ittype)
-                game.Data.RemoveUnit(ittype, Nothing)
+            If game.Data.UnitObj(iunr).SFCount = -1 Then
+                game.Data.HexObj(ix, iy).RemoveUnitFromList(iunr)
+                game.Data.RemoveUnit(iunr, Nothing)
             End If
         Next iu
 
@@ -2803,16 +2803,16 @@ Public Class EventRelatedClass
     ''' hex.
     ''' </summary>
     Sub ExecOffensiveMod(ByVal ix As Integer, ByVal iy As Integer, ByVal sftypegroup As Integer, ByVal tmod As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2839,16 +2839,16 @@ Public Class EventRelatedClass
     ''' hex.
     ''' </summary>
     Sub ExecDefensiveMod(ByVal ix As Integer, ByVal iy As Integer, ByVal sftypegroup As Integer, ByVal tmod As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2871,16 +2871,16 @@ Public Class EventRelatedClass
 
     End Sub
     Sub ExecOffensiveModByPeople(ByVal ix As Integer, ByVal iy As Integer, ByVal people As Integer, ByVal tmod As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2902,16 +2902,16 @@ Public Class EventRelatedClass
 
     End Sub
     Sub ExecDefensiveModByPeople(ByVal ix As Integer, ByVal iy As Integer, ByVal people As Integer, ByVal tmod As Integer, ByVal datastring As String)
-        Dim mval, ppl, xp, rdn, ap, mor, ce, ittype, iu, isf, sft As Integer
+        Dim mval, ppl, xp, rdn, ap, mor, ce, iunr, iu, isf, sft As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
 
 
         For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-            ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+            iunr = game.Data.HexObj(ix, iy).UnitList(iu)
             tsftypqty = New SimpleList
-            For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                mval = game.Data.UnitObj(ittype).SFList(isf)
+            For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                mval = game.Data.UnitObj(iunr).SFList(isf)
                 iq = iq + 1 'ATception
                 sft = game.Data.SFObj(mval).Type
                 ppl = game.Data.SFObj(mval).People
@@ -2938,7 +2938,7 @@ Public Class EventRelatedClass
     ''' have OffMod replaced by tmod.
     ''' </summary>
     Sub ExecOffensiveModByRegime(ByVal regnr As Integer, ByVal pplnr As Integer, ByVal sftypegroup As Integer, ByVal tmod As Integer, ByVal datastring As String)
-        Dim mval, xp, rdn, ap, mor, ce, ittype, iu, isf, sft, ix, iy, ity As Integer
+        Dim mval, xp, rdn, ap, mor, ce, iunr, iu, isf, sft, ix, iy, ity As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
 
@@ -2946,11 +2946,11 @@ Public Class EventRelatedClass
             For iy = 0 To game.Data.MapHeight
 
                 For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-                    ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+                    iunr = game.Data.HexObj(ix, iy).UnitList(iu)
                     tsftypqty = New SimpleList
-                    If game.Data.UnitObj(ittype).Regime = regnr Or regnr = -1 Then
-                        For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                            mval = game.Data.UnitObj(ittype).SFList(isf)
+                    If game.Data.UnitObj(iunr).Regime = regnr Or regnr = -1 Then
+                        For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                            mval = game.Data.UnitObj(iunr).SFList(isf)
                             iq = iq + 1 'ATception
                             sft = game.Data.SFObj(mval).Type
                             ity = game.Data.SFObj(mval).People
@@ -2979,7 +2979,7 @@ Public Class EventRelatedClass
     ''' have DefMod replaced by tmod.
     ''' </summary>
     Sub ExecDefensiveModByRegime(ByVal regnr As Integer, ByVal pplnr As Integer, ByVal sftypegroup As Integer, ByVal tmod As Integer, ByVal datastring As String)
-        Dim mval, xp, rdn, ap, mor, ce, ittype, iu, isf, sft, ix, iy, ity As Integer
+        Dim mval, xp, rdn, ap, mor, ce, iunr, iu, isf, sft, ix, iy, ity As Integer
         Dim tsftypqty As SimpleList
         Dim iq As Integer
 
@@ -2987,11 +2987,11 @@ Public Class EventRelatedClass
             For iy = 0 To game.Data.MapHeight
 
                 For iu = game.Data.HexObj(ix, iy).UnitCounter To 0 Step -1
-                    ittype = game.Data.HexObj(ix, iy).UnitList(iu)
+                    iunr = game.Data.HexObj(ix, iy).UnitList(iu)
                     tsftypqty = New SimpleList
-                    If game.Data.UnitObj(ittype).Regime = regnr Or regnr = -1 Then
-                        For isf = game.Data.UnitObj(ittype).SFCount To 0 Step -1
-                            mval = game.Data.UnitObj(ittype).SFList(isf)
+                    If game.Data.UnitObj(iunr).Regime = regnr Or regnr = -1 Then
+                        For isf = game.Data.UnitObj(iunr).SFCount To 0 Step -1
+                            mval = game.Data.UnitObj(iunr).SFList(isf)
                             iq = iq + 1 'ATception
                             sft = game.Data.SFObj(mval).Type
                             ity = game.Data.SFObj(mval).People

@@ -259,7 +259,7 @@ Partial Public Class HandyFunctionsclass
     Public Sub SetAntiSupplyKills(ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal suppts As Integer, ByVal sftypenr As Integer, ByVal qty As Integer)
         Dim x, y, nr As Integer
         Dim hexkills(game.Data.RegimeCounter), stop1, stop2, anticross, hex1x, hex1y As Integer
-        Dim precision As Single
+        Dim lossshare As Single
         Dim elems(game.Data.RegimeCounter) As Integer
         Dim kills(game.Data.RegimeCounter) As Integer
         Dim a(game.Data.MapWidth, game.Data.MapHeight) As Integer
@@ -304,20 +304,20 @@ Partial Public Class HandyFunctionsclass
         For i = 0 To game.Data.RegimeCounter
             If i <> game.Data.Turn And game.Data.RegimeObj(game.Data.Turn).RegimeRel(i) = 0 Then
                 ' A regime's share of the losses is its part of all damage on the path.
-                If anticross > 0 Then precision = kills(i) / anticross Else precision = 0
+                If anticross > 0 Then lossshare = kills(i) / anticross Else lossshare = 0
                 If suppts > 0 Then
-                    j = precision * suppts
+                    j = lossshare * suppts
                     ' Stochastic rounding: the fractional part becomes one extra loss with that
-                    ' probability. For example, precision 0.25 and 10 supply points give 2, plus a
+                    ' probability. For example, lossshare 0.25 and 10 supply points give 2, plus a
                     ' 50% chance of 3.
-                    If Rnd() < (precision * suppts) - j Then j += 1
+                    If Rnd() < (lossshare * suppts) - j Then j += 1
                     ' Caps the running total so the shares handed out never exceed suppts.
                     If j + remainingts > suppts Then j = suppts - remainingts
                     hexkills(i) += j
                     remainingts += j
                 Else
-                    j = precision * qty
-                    If Rnd() < (precision * qty) - j Then j += 1
+                    j = lossshare * qty
+                    If Rnd() < (lossshare * qty) - j Then j += 1
                     If j + remainingts > qty Then j = qty - remainingts
                     hexkills(i) += j
                     remainingts += j
@@ -346,8 +346,8 @@ Partial Public Class HandyFunctionsclass
         For i = 0 To game.Data.RegimeCounter
             'cp infra kills
             If i <> game.Data.Turn And game.Data.RegimeObj(game.Data.Turn).RegimeRel(i) = 0 Then
-                If anticross > 0 Then precision = kills(i) / anticross Else precision = 0
-                If precision > 0 Then
+                If anticross > 0 Then lossshare = kills(i) / anticross Else lossshare = 0
+                If lossshare > 0 Then
                     r = 0 : l = 0
                     ' Supply losses are recorded only when suppts is positive. The block below
                     ' records item and power point losses only when qty is positive.
@@ -562,8 +562,8 @@ Partial Public Class HandyFunctionsclass
     Public Sub ZipFile(ByVal FileToZip As String)
         Dim Password As String = "ZIP_PASSWORD_PLACEHOLDER"
         Const CompressionLevel As Integer = 6
-        Dim ZipReturn As String = System.IO.Path.GetDirectoryName(FileToZip)
-        Dim filename As String = ZipReturn + "/" + "temp.txt"
+        Dim zipdir As String = System.IO.Path.GetDirectoryName(FileToZip)
+        Dim filename As String = zipdir + "/" + "temp.txt"
 
         If System.IO.File.Exists(filename) Then
             System.IO.File.Delete(filename)
@@ -578,11 +578,11 @@ Partial Public Class HandyFunctionsclass
         Dim buffer(fs1.Length - 1) As Byte
         fs1.Read(buffer, 0, buffer.Length)
         ' The entry is named after the temporary copy's path, not after FileToZip.
-        Dim scarletteo As New Zip.ZipEntry(filename)
+        Dim zipitem As New Zip.ZipEntry(filename)
 
 
-        scarletteo.DateTime = DateTime.Now
-        scarletteo.Size = fs1.Length
+        zipitem.DateTime = DateTime.Now
+        zipitem.Size = fs1.Length
         fs1.Close()
         Dim outStreamb As Zip.ZipOutputStream
 
@@ -593,7 +593,7 @@ Partial Public Class HandyFunctionsclass
         outStream = New Zip.ZipOutputStream(File.Create(FileToZip))
         outStream.SetLevel(CompressionLevel)
         outStream.Password = Password
-        outStream.PutNextEntry(scarletteo)
+        outStream.PutNextEntry(zipitem)
         outStream.Write(buffer, 0, buffer.Length)
         outStream.Finish()
 

@@ -291,7 +291,7 @@ Partial Public Class HandyFunctionsclass
         'It tries to detect the dominant SFtype if stack is seen and the dominant regime
 
         Dim regnr As Integer
-        Dim forseematter As Integer
+        Dim recordstep As Integer
         Dim i As Integer
 
         For regnr = 0 To game.Data.RegimeCounter
@@ -299,17 +299,17 @@ Partial Public Class HandyFunctionsclass
             ' for all of them when fog of war is off.
             If regnr <> curreg AndAlso (game.Data.HexObj(x, y).ReconPts(regnr) > 0 Or game.Data.FOWOn = False) Then
 
-                forseematter = 1
+                recordstep = 1
 
                 ' VB's And does not short-circuit, so CanWeSeeUnit(hisdata2, ...) is evaluated
                 ' whenever histyp is 2, whatever hisdata holds. The step is dropped only when
                 ' hisdata is 0 and the unit is not seen.
                 If histyp = 2 AndAlso (hisdata = 0 And CanWeSeeUnit(hisdata2, regnr) < 1) Then
 
-                    forseematter = 0
+                    recordstep = 0
 
                 End If
-                If forseematter = 1 Then
+                If recordstep = 1 Then
 
 
                     'If its an attack, do attacks remain invisible until they take effect?
@@ -731,7 +731,7 @@ Partial Public Class HandyFunctionsclass
         Dim u As Integer
 
         Dim ss As Integer = 0
-        Dim sfnr, U0, sftype, baseneed, basesarriage, hqneed, totneed, totsar As Integer
+        Dim sfnr, U0, sftype, baseneed, basecarryneed, hqneed, totneed, totsar As Integer
 
         ' A unit with X = -1 is not on the map and needs no supply.
         If game.Data.UnitObj(unr).X = -1 Then
@@ -758,7 +758,7 @@ Partial Public Class HandyFunctionsclass
                 baseneed = game.Data.SFTypeObj(sftype).BasicSupplyNeed * 1.5 * U0 'see also 'UnitSupplyneed'
                 ' After the loop this holds the value for the last SF in the list only. That value
                 ' is used below.
-                basesarriage = CInt(game.Data.SFTypeObj(sftype).BasicSupplyNeed / 2 * U0)
+                basecarryneed = CInt(game.Data.SFTypeObj(sftype).BasicSupplyNeed / 2 * U0)
 
                 'a sea unit needs its carrying capacity in a port and nothing elsewhere
                 If game.Data.SFTypeObj(sftype).Theater = 1 Then
@@ -801,11 +801,11 @@ Partial Public Class HandyFunctionsclass
                 u = 0
             End If
 
-            If basesarriage > 0 Then
-                If basesarriage < u Then
-                    ' This works out to u times SOSupReqPercent. When basesarriage is u or more,
+            If basecarryneed > 0 Then
+                If basecarryneed < u Then
+                    ' This works out to u times SOSupReqPercent. When basecarryneed is u or more,
                     ' the percentage is not applied at all.
-                    u = CInt((basesarriage + Int(u - basesarriage)) * (game.Data.UnitObj(unr).SOSupReqPercent / 100))
+                    u = CInt((basecarryneed + Int(u - basecarryneed)) * (game.Data.UnitObj(unr).SOSupReqPercent / 100))
                 Else
                     u = Int(u)
                 End If

@@ -446,7 +446,7 @@ Partial Public Class HandyFunctionsclass
     Sub DoResMod()
         'This sub will modify all the costs by factoring res mod
         Dim i, j As Integer
-        Dim refactor As Single
+        Dim rescostfactor As Single
         Dim maxprod As Integer
 
         ' SupplyConsume is reset for every unit even when one of the early exits below is taken.
@@ -463,12 +463,12 @@ Partial Public Class HandyFunctionsclass
         ' Each call scales the current costs again, so repeated calls compound. Example: total
         ' MaxProd 500 and ResMod 1000 give 0.5, so a cost of 30 becomes 15 and a cost of 1 becomes
         ' 0, which is then raised to 1.
-        refactor = maxprod / game.Data.ResMod
+        rescostfactor = maxprod / game.Data.ResMod
         For i = 0 To game.Data.ResearchCounter
             For j = 0 To 19
                 ' Costs of 0 or less are left as they are.
                 If game.Data.ResearchObj(i).PointCost(j) > 0 Then
-                    game.Data.ResearchObj(i).PointCost(j) = Int(game.Data.ResearchObj(i).PointCost(j) * refactor)
+                    game.Data.ResearchObj(i).PointCost(j) = Int(game.Data.ResearchObj(i).PointCost(j) * rescostfactor)
                     If game.Data.ResearchObj(i).PointCost(j) < 1 Then game.Data.ResearchObj(i).PointCost(j) = 1
                 End If
             Next j
@@ -512,8 +512,8 @@ Partial Public Class HandyFunctionsclass
 
     Sub RedimStats()
         Dim reg As Integer
-        Dim hone, heigth As Integer
-        Dim assets, i As Integer
+        Dim hx, hy As Integer
+        Dim backfacing, i As Integer
         Dim tempcoordinate As Coordinate
 
         ' Up to round 1 the statistics arrays are rebuilt empty; from then on the existing
@@ -546,27 +546,27 @@ Partial Public Class HandyFunctionsclass
         End If
 
 
-        For hone = 0 To game.Data.MapWidth
+        For hx = 0 To game.Data.MapWidth
 
-            For heigth = 0 To game.Data.MapHeight
+            For hy = 0 To game.Data.MapHeight
 
                 For i = 1 To 6
-                    tempcoordinate = HexNeighbour(hone, heigth, i)
+                    tempcoordinate = HexNeighbour(hx, hy, i)
                     If tempcoordinate.onmap Then
                         ' Directions run 1 to 6 while RiverType is indexed 0 to 5. A river on a
                         ' side that touches a sea hex is cleared on both hexes, using the
                         ' neighbour's facing back to this hex.
-                        If game.Data.HexObj(hone, heigth).RiverType(i - 1) > -1 Then
+                        If game.Data.HexObj(hx, hy).RiverType(i - 1) > -1 Then
                             If game.Data.LandscapeTypeObj(game.Data.HexObj(tempcoordinate.x, tempcoordinate.y).LandscapeType).IsSea Then
-                                game.Data.HexObj(hone, heigth).RiverType(i - 1) = -1
-                                assets = HexFacing(tempcoordinate.x, tempcoordinate.y, hone, heigth)
-                                game.Data.HexObj(tempcoordinate.x, tempcoordinate.y).RiverType(assets - 1) = -1
+                                game.Data.HexObj(hx, hy).RiverType(i - 1) = -1
+                                backfacing = HexFacing(tempcoordinate.x, tempcoordinate.y, hx, hy)
+                                game.Data.HexObj(tempcoordinate.x, tempcoordinate.y).RiverType(backfacing - 1) = -1
                             End If
                         End If
                     End If
                 Next i
-            Next heigth
-        Next hone
+            Next hy
+        Next hx
 
 
         ' These are reallocated, so any earlier contents are lost and every cell is reset to 0.

@@ -224,7 +224,7 @@ Partial Public Class HandyFunctionsclass
     Public Function CanUnitIntercept(ByVal unr As Int32, ByVal target As Coordinate, ByVal vsregime As Int32) As Boolean
 
         If game.Data.UnitObj(unr).SOInterceptRdnStop >= GetAverageAirRdn(unr, False) Then Return False
-        Dim dona As Int32
+        Dim canintercept As Int32
         Dim enem, ingroup As Int32
         Dim sreg As Int32
         Dim rsf1 As Int32
@@ -255,26 +255,26 @@ Partial Public Class HandyFunctionsclass
             ' stop value. The unit must also stand on a location or a sea hex, and the checks
             ' below further require an airfield or sea.
             If Me.HasUnitAirSF(unr, True, True, False) AndAlso (game.Data.HexObj(x, y).Location > -1 Or game.Data.LandscapeTypeObj(game.Data.HexObj(x, y).LandscapeType).IsSea = True) Then
-                dona = 0
+                canintercept = 0
 
                 If game.Data.HexObj(x, y).Location > -1 Then
                     If game.Data.LocTypeObj(game.Data.LocObj(game.Data.HexObj(x, y).Location).Type).IsAirfield = True Then
-                        dona = 1
+                        canintercept = 1
                     End If
                 End If
 
-                If game.Data.LandscapeTypeObj(game.Data.HexObj(x, y).LandscapeType).IsSea = True Then dona = 1
+                If game.Data.LandscapeTypeObj(game.Data.HexObj(x, y).LandscapeType).IsSea = True Then canintercept = 1
 
                 If game.Data.LandscapeTypeObj(game.Data.HexObj(target.x, target.y).LandscapeType).IsSea = True Then
                     If game.Data.HexObj(target.x, target.y).UnitCounter > -1 Then
                         enem = game.Data.HexObj(target.x, target.y).UnitList(0)
                         ' Only the first unit on the sea target hex is checked. If that unit
                         ' belongs to another regime, the interception is cancelled.
-                        If game.Data.UnitObj(enem).Regime <> game.Data.UnitObj(unr).Regime Then dona = 0
+                        If game.Data.UnitObj(enem).Regime <> game.Data.UnitObj(unr).Regime Then canintercept = 0
                     End If
                 End If
 
-                If dona = 1 Then
+                If canintercept = 1 Then
 
                     ' The intercept range is the lowest air readiness times RuleVar(147),
                     ' truncated. For example, readiness 60 with a factor of 0.5 gives 30.

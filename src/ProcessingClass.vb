@@ -629,8 +629,8 @@ Public Class ProcessingClass
         Dim tlist As SimpleList
         Dim mapdis As Integer
         Dim x As Integer
-        Dim transpect As Single
-        Dim sood As Integer
+        Dim supplyratio As Single
+        Dim recipient As Integer
         Dim arraynr As Integer
         Dim tempsup As Integer
         Dim delta As Integer
@@ -786,9 +786,9 @@ Public Class ProcessingClass
                         ' total demanded, its own need included. Example: Supply 60 against 120
                         ' gives 0.5, so a unit asking 40 is offered 20.
                         If tempsup > tsup Then
-                            transpect = tsup / tempsup
+                            supplyratio = tsup / tempsup
                         Else
-                            transpect = 1
+                            supplyratio = 1
                         End If
 
                         For x = 0 To avec.Data.UnitCounter
@@ -803,7 +803,7 @@ Public Class ProcessingClass
                                         If avec.Data.UnitObj(x).IsHQ = True Then
                                             ctohqsup += reqsup(x)
                                         End If
-                                        ctohqsup = Int(ctohqsup * transpect)
+                                        ctohqsup = Int(ctohqsup * supplyratio)
                                         tlist.Add(x, 0, ctohqsup, 0, 0, 0, 0)
                                     End If
                                 End If
@@ -829,7 +829,7 @@ Public Class ProcessingClass
 
                                 For x = 0 To tlist.Counter
                                     If tlist.Data2(x) = 0 Then
-                                        sood = tlist.Id(x)
+                                        recipient = tlist.Id(x)
                                         ctohqsup = tlist.Data1(x)
                                         osprev = ctohqsup
 
@@ -848,17 +848,17 @@ Public Class ProcessingClass
                                         ' leaves the HQ; 20 percent anti-supply loses 15, so 60
                                         ' arrives.
                                         reqsupinc = ctohqsup
-                                        delta = avec.HandyFunctionsObj.GetAntiSupply(avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, avec.Data.UnitObj(sood).X, avec.Data.UnitObj(sood).Y)
+                                        delta = avec.HandyFunctionsObj.GetAntiSupply(avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, avec.Data.UnitObj(recipient).X, avec.Data.UnitObj(recipient).Y)
                                         delta = Int(ctohqsup * (delta / 100))
 
                                         ctohqsup -= delta
                                         avec.Data.RegimeObj(avec.Data.Turn).SASSupplyLost += delta
-                                        avec.HandyFunctionsObj.SetAntiSupplyKills(avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, avec.Data.UnitObj(sood).X, avec.Data.UnitObj(sood).Y, delta, 0, 0)
+                                        avec.HandyFunctionsObj.SetAntiSupplyKills(avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, avec.Data.UnitObj(recipient).X, avec.Data.UnitObj(recipient).Y, delta, 0, 0)
 
-                                        avec.Data.UnitObj(sood).Supply += ctohqsup
-                                        reqpart(sood) += ctohqsup
-                                        avec.Data.UnitObj(sood).SupplyLost += delta
-                                        avec.Data.UnitObj(sood).SupplyIn += ctohqsup
+                                        avec.Data.UnitObj(recipient).Supply += ctohqsup
+                                        reqpart(recipient) += ctohqsup
+                                        avec.Data.UnitObj(recipient).SupplyLost += delta
+                                        avec.Data.UnitObj(recipient).SupplyIn += ctohqsup
                                         avec.Data.UnitObj(unr).SupplyOut += reqsupinc
                                         tlist.Data1(x) -= ctohqsup
                                         avec.Data.UnitObj(unr).Supply -= reqsupinc
@@ -896,13 +896,13 @@ Public Class ProcessingClass
     ''' </summary>
     Sub LocationProduction()
 
-        Dim denshon As Integer
+        Dim predictmovetype As Integer
         Dim unr As Integer
         Dim loc As Integer
         Dim loctype As Integer
         Dim x As Integer
         Dim y As Integer
-        Dim remittance As Integer
+        Dim navyunr As Integer
         Dim regnrno As Integer
         Dim tarmor As Integer
         Dim cpc As Integer
@@ -930,7 +930,7 @@ Public Class ProcessingClass
         Dim oldxp As Integer
         Dim anyrdnloss As Single
 
-        denshon = avec.Data.RuleVar(0)
+        predictmovetype = avec.Data.RuleVar(0)
         ignoreint = avec.Data.RuleVar(3)
 
         If avec.Data.LocCounter = -1 Then Exit Sub
@@ -969,10 +969,10 @@ Public Class ProcessingClass
                     ' The location hex must be among the HQ's predicted hexes. Not found, HQ off
                     ' the map or no HQ all set Data1 = 1, which zeroes output but still lets the
                     ' remainder grow.
-                    denshon = avec.Data.RuleVar(99)
+                    predictmovetype = avec.Data.RuleVar(99)
                     ignoreint = avec.Data.RuleVar(3)
                     If avec.Data.RegimeObj(avec.Data.Turn).AI = False And avec.Data.RuleVar(312) = 1 Then ignoreint = 0
-                    PList = avec.HandyFunctionsObj.MakeMovePrediction2(avec.Data.Turn, denshon, 99, ignoreint, avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, True, True, False, True, False, False, False, False, False, False, False, 0)
+                    PList = avec.HandyFunctionsObj.MakeMovePrediction2(avec.Data.Turn, predictmovetype, 99, ignoreint, avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, True, True, False, True, False, False, False, False, False, False, False, 0)
                     If PList.counter > -1 Then
                         onp = False
                         For y = 0 To PList.counter
@@ -1007,7 +1007,7 @@ Public Class ProcessingClass
             unr = avec.Data.LocObj(cpc).HQ
 
             If avec.Data.RegimeObj(avec.Data.Turn).AI = False And avec.Data.RuleVar(312) = 1 Then ignoreint = 0
-            PList = avec.HandyFunctionsObj.MakeMovePrediction2(avec.Data.Turn, denshon, 99, ignoreint, avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, True, True, False, True, False, False, False, False, False, False, False, 0)
+            PList = avec.HandyFunctionsObj.MakeMovePrediction2(avec.Data.Turn, predictmovetype, 99, ignoreint, avec.Data.UnitObj(unr).X, avec.Data.UnitObj(unr).Y, True, True, False, True, False, False, False, False, False, False, False, 0)
 
             loctype = avec.Data.LocObj(cpc).Type
             p = 0
@@ -1183,14 +1183,14 @@ Public Class ProcessingClass
                             ' Naval SFs built away from the HQ's hex join a navy unit at the
                             ' location. With none there, this slot's output is lost.
                             If avec.Data.SFTypeObj(avec.Data.ItemTypeObj(ttar).IsSFType).Theater = 1 And Not (avec.Data.LocObj(cpc).X = avec.Data.UnitObj(unr).X And avec.Data.LocObj(cpc).Y = avec.Data.UnitObj(unr).Y) Then
-                                remittance = avec.HandyFunctionsObj.GetNavyUnitForProduction(avec.Data.LocObj(cpc).X, avec.Data.LocObj(cpc).Y)
-                                If remittance > -1 Then
-                                    avec.HandyFunctionsObj.AddTroops(remittance, avec.Data.ItemTypeObj(ttar).IsSFType, avec.Data.LocObj(cpc).People, trem, 0, 100, 0, avec.Data.PeopleObj(avec.Data.LocObj(cpc).People).BaseMorale(avec.Data.PeopleObj(avec.Data.RegimeObj(avec.Data.Turn).People).PeopleGroup), -1, 0, 0, 0)
+                                navyunr = avec.HandyFunctionsObj.GetNavyUnitForProduction(avec.Data.LocObj(cpc).X, avec.Data.LocObj(cpc).Y)
+                                If navyunr > -1 Then
+                                    avec.HandyFunctionsObj.AddTroops(navyunr, avec.Data.ItemTypeObj(ttar).IsSFType, avec.Data.LocObj(cpc).People, trem, 0, 100, 0, avec.Data.PeopleObj(avec.Data.LocObj(cpc).People).BaseMorale(avec.Data.PeopleObj(avec.Data.RegimeObj(avec.Data.Turn).People).PeopleGroup), -1, 0, 0, 0)
 
                                     If avec.Data.RegimeObj(avec.Data.Turn).AI = True Then
                                         ' AI regimes also get the SupplyCarry of the new troops as
                                         ' supply.
-                                        avec.Data.UnitObj(remittance).Supply += (avec.Data.SFTypeObj(avec.Data.ItemTypeObj(ttar).IsSFType).SupplyCarry * trem)
+                                        avec.Data.UnitObj(navyunr).Supply += (avec.Data.SFTypeObj(avec.Data.ItemTypeObj(ttar).IsSFType).SupplyCarry * trem)
                                     End If
 
                                     avec.Data.RegimeObj(regnrno).SProd(ttar, avec.Data.Round) += trem
@@ -2535,7 +2535,7 @@ Public Class ProcessingClass
 
         Dim retval As New OrderResult
         Dim newcel As New Coordinate
-        Dim coway As Integer
+        Dim movecost As Integer
         Dim nf As Integer
         Dim j As Integer
         Dim unittotype As Integer
@@ -2566,7 +2566,7 @@ Public Class ProcessingClass
         newcel = avec.HandyFunctionsObj.HexNeighbour(x, y, facing + 1)
         ' Move cost is read before the bridge or road exists, so the builder pays the unimproved
         ' cost to step into the far hex.
-        coway = avec.HandyFunctionsObj.MoveApCostPreview(unr, x, y, newcel.x, newcel.y, False, False, False, False, False, False, False, False, -1)
+        movecost = avec.HandyFunctionsObj.MoveApCostPreview(unr, x, y, newcel.x, newcel.y, False, False, False, False, False, False, False, False, -1)
 
         If avec.Data.HexObj(x, y).RiverType(facing) > -1 Then
             nf = avec.HandyFunctionsObj.HexFacing(newcel.x, newcel.y, x, y) - 1
@@ -2583,7 +2583,7 @@ Public Class ProcessingClass
 
         For j = 0 To avec.Data.UnitObj(unr).SFCount
             unittotype = avec.Data.UnitObj(unr).SFList(j)
-            avec.Data.SFObj(unittotype).Ap -= coway
+            avec.Data.SFObj(unittotype).Ap -= movecost
             w += avec.Data.SFObj(unittotype).EP
         Next j
 

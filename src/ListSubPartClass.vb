@@ -326,7 +326,7 @@ Public Class ListSubPartClass
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
 
         Dim maxsize As Integer
-        Dim orgy As Integer = y
+        Dim oy As Integer = y
         y = Int(y / 16)
 
         Dim yoffset As Integer = 0
@@ -358,12 +358,12 @@ Public Class ListSubPartClass
                 clickscroll = 1
                 maxsize = (ListSize + 1) * ItemSize
                 If DoTopAndBottom Then
-                    orgy = orgy - ItemSize
+                    oy = oy - ItemSize
                 End If
-                If orgy < 1 Then orgy = 1
-                Dim l As Single = (orgy / maxsize)
+                If oy < 1 Then oy = 1
+                Dim l As Single = (oy / maxsize)
                 ' Jump so the clicked point of the track becomes the middle of the view. E.g.
-                ' ListSize 10, 100 entries, header shown, click at y 104: orgy 88 of 176 gives 50,
+                ' ListSize 10, 100 entries, header shown, click at y 104: oy 88 of 176 gives 50,
                 ' minus 5 gives a top of 45.
                 Dim newtop As Integer = l * ListObj.ListCount
                 newtop = newtop - ListSize / 2
@@ -394,7 +394,7 @@ Public Class ListSubPartClass
     Public Overrides Function MouseMove(ByVal x As Integer, ByVal y As Integer) As Boolean
 
         Dim maxsize As Integer
-        Dim orgy As Integer = y
+        Dim oy As Integer = y
         y = Int(y / 16)
 
         Dim yoffset As Integer = 0
@@ -414,10 +414,10 @@ Public Class ListSubPartClass
 
             maxsize = (ListSize + 1) * ItemSize
             If DoTopAndBottom Then
-                orgy = orgy - ItemSize
+                oy = oy - ItemSize
             End If
-            If orgy < 1 Then orgy = 1
-            Dim l As Single = orgy / maxsize
+            If oy < 1 Then oy = 1
+            Dim l As Single = oy / maxsize
             Dim newtop As Integer = l * ListObj.ListCount
             newtop = newtop - ListSize / 2
             If newtop < 0 Then newtop = 0

@@ -68,16 +68,16 @@ Public Class NumberSliderSubPartClass2
         DrawBlock(g, 0, 20, Width, 20, 0, 0, 0, 166)
 
         Dim pix As Integer
-        Dim mustosee As Integer
+        Dim trackwidth As Integer
 
         ' The track sits between the inner button pairs. With Width 300 it is 209 pixels; curval
         ' 50 of maxval 100 gives pix 104, then 93 after the shift, so the marker is drawn at x
         ' 133.
-        mustosee = Width - 91
+        trackwidth = Width - 91
         If maxval > 0 Then
-            pix = Int(curval / maxval * mustosee)
+            pix = Int(curval / maxval * trackwidth)
         Else
-            pix = mustosee
+            pix = trackwidth
         End If
         pix = pix - 11
         ' The clamp keeps the marker from being drawn left of x 40, over the small-step button.

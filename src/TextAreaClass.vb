@@ -73,7 +73,7 @@ Public Class TextAreaClass
         ' 1. Sort tText to desired width..
 
         Dim i As Integer         ' Generic store
-        Dim commai As Integer    ' New line pos
+        Dim breaki As Integer    ' New line pos
         Dim spacei As Integer    ' Space pos   
         Dim nexti As Integer     ' set to next word (if done line)
         Dim sofar As String      ' current line
@@ -100,14 +100,14 @@ Public Class TextAreaClass
             sofar = ""
             Do While nexti = 1
 
-                commai = InStr(tText, vbCrLf)
+                breaki = InStr(tText, vbCrLf)
                 spacei = InStr(tText, " ")
 
                 ' With no space left, 9999 lets any remaining line break win the comparison.
                 If spacei = 0 Then spacei = 9999
-                If (commai < spacei) And (commai > 0) Then
+                If (breaki < spacei) And (breaki > 0) Then
 
-                    i = commai
+                    i = breaki
                     nexti = 0 ' Br
 
                     nextlen = 0

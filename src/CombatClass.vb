@@ -182,19 +182,19 @@ Public Class CombatClass
                 CombatType = LANDATTACK
             End If
             If attacktype = REBEL Then
-                CombatType = 2
+                CombatType = SEAATTACK
             End If
             If attacktype = LANDSURPRISE Then
-                CombatType = 3
+                CombatType = ARTATTACK
             End If
             If attacktype = AIRRECON Then
-                CombatType = 4
+                CombatType = SEAARTATTACK
             End If
             If attacktype = AIRSUPPLY Then
-                CombatType = 5
+                CombatType = AIRSTRIKE
             End If
             If attacktype = AIRLIFT Then
-                CombatType = 6
+                CombatType = BOMB
             End If
             If attacktype = 19 Then
                 CombatType = PARADROP
@@ -203,13 +203,13 @@ Public Class CombatClass
                 CombatType = AMPH
             End If
             If attacktype = 1 Then
-                CombatType = 11
+                CombatType = LANDSURPRISE
             End If
             If attacktype = 31 Then
                 CombatType = REBEL
             End If
             If attacktype = 33 Then
-                CombatType = 13
+                CombatType = AIRRECON
             End If
             If attacktype = 40 Then
                 CombatType = AIRSUPPLY
@@ -290,7 +290,7 @@ Public Class CombatClass
                 End If
             Next u
 
-            If CombatType = 5 Or CombatType = 6 Or CombatType = PARADROP Or CombatType = 13 Or CombatType = 14 Or CombatType = 15 Then
+            If CombatType = AIRSTRIKE Or CombatType = BOMB Or CombatType = PARADROP Or CombatType = AIRRECON Or CombatType = AIRSUPPLY Or CombatType = AIRLIFT Then
                 bigaa = 0
                 help = -1
                 ' Over an attacker-owned or neutral hex, the enemy regime with the highest total
@@ -740,7 +740,7 @@ Public Class CombatClass
         ' Attackers use AttackArt in artillery and sea-artillery combat and AttackPower otherwise;
         ' a defender always uses AttackPowerDef. defval is always the target's plain DefPower.
         If IList(attnr).IAttacker = 1 Then
-            If CombatType = 3 Or CombatType = 4 Then
+            If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
                 attval = game.Data.SFTypeObj(IList(attnr).ISFType).AttackArt(ownunitgroup)
             Else
                 attval = game.Data.SFTypeObj(IList(attnr).ISFType).AttackPower(ownunitgroup)
@@ -892,7 +892,7 @@ Public Class CombatClass
         End If
 
         If IList(attnr).IAttacker = 0 Then
-            If CombatType = 11 Then
+            If CombatType = LANDSURPRISE Then
                 attval *= game.Data.RuleVar(108)
                 AddDetail("Attval after LANDSURPRISE mod: " & Str(attval))
             End If
@@ -1307,7 +1307,7 @@ Public Class CombatClass
         Dim typ As Integer
         Dim slot As Integer
 
-        If CombatType = LANDATTACK Or CombatType = SEAATTACK Or CombatType = PARADROP Or CombatType = AMPH Or CombatType = 11 Or CombatType = REBEL Then
+        If CombatType = LANDATTACK Or CombatType = SEAATTACK Or CombatType = PARADROP Or CombatType = AMPH Or CombatType = LANDSURPRISE Or CombatType = REBEL Then
 
             For c = 0 To ICounter
                 If IList(c).IAttacker = 0 And (IList(c).IRetreat > 0 Or IList(c).IRetreated > 0) Then
@@ -1351,7 +1351,7 @@ Public Class CombatClass
         ' slot gets the credit.
         If CombatRound > 30 Then
             'dont let it go on forever
-            If CombatType = LANDATTACK Or CombatType = SEAATTACK Or CombatType = PARADROP Or CombatType = AMPH Or CombatType = 11 Or CombatType = REBEL Then
+            If CombatType = LANDATTACK Or CombatType = SEAATTACK Or CombatType = PARADROP Or CombatType = AMPH Or CombatType = LANDSURPRISE Or CombatType = REBEL Then
                 For c = 0 To ICounter
                     If IList(c).IAttacker = 1 Then
                         If IList(c).IKilled = 0 Then
@@ -1419,7 +1419,7 @@ Public Class CombatClass
         ' capacity over the summed Frontage of land attackers able to attack, capped at 1.
         ' Capacity 12 and frontage 20 gives 0.6. An empty front counts as 1, so there is no
         ' division by zero.
-        If CombatType = REBEL Or CombatType = 1 Or CombatType = 10 Or CombatType = 9 Then
+        If CombatType = REBEL Or CombatType = LANDATTACK Or CombatType = AMPH Or CombatType = PARADROP Then
             For c = 0 To ICounter
                 If TestAttack(c) = True Then
                     If game.Data.SFTypeObj(IList(c).ISFType).Theater = 0 Then
@@ -1440,7 +1440,7 @@ Public Class CombatClass
         CrowdingDefMod = 1
 
         ' Defender crowding uses RuleVar(30) as capacity and leaves out remote AA.
-        If CombatType = REBEL Or CombatType = 1 Or CombatType = 10 Or CombatType = 9 Or CombatType = 3 Or CombatType = 4 Or CombatType = 5 Or CombatType = 6 Then
+        If CombatType = REBEL Or CombatType = LANDATTACK Or CombatType = AMPH Or CombatType = PARADROP Or CombatType = ARTATTACK Or CombatType = SEAARTATTACK Or CombatType = AIRSTRIKE Or CombatType = BOMB Then
             For c = 0 To ICounter
                 If TestAttack(c) = True And IList(c).IAA < 1 Then
                     If game.Data.SFTypeObj(IList(c).ISFType).Theater = 0 Then
@@ -1679,16 +1679,16 @@ Public Class CombatClass
             If CombatType = LANDATTACK Or CombatType = SEAATTACK Or CombatType = LANDSURPRISE Then
                 UList(UCounter).UApMoveCost = game.HandyFunctionsObj.MoveApCostPreview(tunr, tfrom.x, tfrom.y, ttoo.x, ttoo.y, True, False, False, False, False, False, False, False, -1)
                 UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestAp(tunr, False)
-            ElseIf CombatType = 3 Then 'art
+            ElseIf CombatType = ARTATTACK Then 'art
                 UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestlandartAp(tunr, defdist)
-            ElseIf CombatType = 4 Then 'sea art
+            ElseIf CombatType = SEAARTATTACK Then 'sea art
                 UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestseaartAp(tunr, defdist)
             ElseIf CombatType = AIRSTRIKE Or CombatType = BOMB Or CombatType = AIRRECON Or CombatType = AIRSUPPLY Or CombatType = AIRLIFT Then
                 test = False
                 ' An airlift into an attacker-owned airfield is predicted with different movement
                 ' flags. In every air case the AP cost is read from the prediction at the target
                 ' hex.
-                If CombatType = 15 Then
+                If CombatType = AIRLIFT Then
                     If game.Data.HexObj(TargetX, TargetY).Regime = AttackerRegime Then
                         If game.Data.HexObj(TargetX, TargetY).Location > -1 Then
                             If game.Data.LocTypeObj(game.Data.LocObj(game.Data.HexObj(TargetX, TargetY).Location).Type).IsAirfield = True Then
@@ -1794,7 +1794,7 @@ Public Class CombatClass
                         End If
                     End If
 
-                    If CombatType = 3 Or CombatType = 4 Then
+                    If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
                         If UList(c).Uattacker = 1 Then
                             dist = game.HandyFunctionsObj.Distance(game.Data.UnitObj(UList(c).UNr).X, game.Data.UnitObj(UList(c).UNr).Y, CombatTarget.x, CombatTarget.y)
 
@@ -1807,14 +1807,14 @@ Public Class CombatClass
 
                     ' Land artillery leaves attacking naval SFs out. Sea artillery leaves
                     ' defending naval SFs and attacking non-naval SFs out.
-                    If CombatType = 3 Then
+                    If CombatType = ARTATTACK Then
                         If UList(c).Uattacker = 1 Then
                             If game.Data.SFTypeObj(y1).Theater = 1 Then
                                 tyy = 1
                             End If
                         End If
                     End If
-                    If CombatType = 4 Then
+                    If CombatType = SEAARTATTACK Then
                         If UList(c).Uattacker = 0 Then
                             If game.Data.SFTypeObj(y1).Theater = 1 Then
                                 tyy = 1
@@ -2016,7 +2016,7 @@ Public Class CombatClass
                         ' neither attack nor be targeted before round 6. In round 5 the defending
                         ' interceptor units and all other defending air break off in orderly
                         ' retreat, and the transports leave below.
-                        If CombatType = 9 Then 'PARADROP
+                        If CombatType = PARADROP Then
                             If CombatRound = 5 Then
                                 If UList(u).UDefIntercept = True Then
                                     For c = 0 To ICounter
@@ -2076,7 +2076,7 @@ Public Class CombatClass
                             UList(u).URetreatMode = 2
                         End If
                     End If
-                    If CombatType = 11 Then 'LANDSURPRISE
+                    If CombatType = LANDSURPRISE Then
                         If CombatRound = 2 Then 'because can move again
                             For c = 0 To ICounter
                                 If IList(c).IUnr = UList(u).UNr Then
@@ -2089,7 +2089,7 @@ Public Class CombatClass
                             UList(u).URetreatMode = 4
                         End If
                     End If
-                    If CombatType = 9 Then 'PARADROP
+                    If CombatType = PARADROP Then
                         If CombatRound = 5 Then
                             If UList(u).UParadropper = False Then
                                 For c = 0 To ICounter
@@ -2114,7 +2114,7 @@ Public Class CombatClass
 
                 Else
 
-                    If CombatType = 9 Then 'PARADROP
+                    If CombatType = PARADROP Then
                         If CombatRound = 5 Then
                             If UList(u).UParadropper = False And paradropdone = False Then
                                 DoParaDropperCasualties()
@@ -2223,7 +2223,7 @@ Public Class CombatClass
                     probmod = 0
                 End If
 
-                If CombatType = 3 Or CombatType = 4 Then
+                If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
                     probmod = 0
                 End If
 
@@ -2338,7 +2338,7 @@ Public Class CombatClass
                 probmod = Int(probmod / 2)
             End If
 
-            If CombatType = 3 Or CombatType = 4 Then
+            If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
                 probmod = 0
             End If
 
@@ -2573,7 +2573,7 @@ Public Class CombatClass
                 End If
             End If
 
-            If CombatType = 6 Then 'bomb
+            If CombatType = BOMB Then 'bomb
                 'give reputation
 
                 For c = 0 To ICounter
@@ -3160,7 +3160,7 @@ Public Class CombatClass
                     If IList(c).ISFNr = testsf Then
                         If IList(c).IKilled = 0 Then
                             If IList(c).IAttacker = 1 Then
-                                If game.Data.SFTypeObj(IList(c).ISFType).ArtRange < 1 Or Not (CombatType = 3 Or CombatType = 4) Then
+                                If game.Data.SFTypeObj(IList(c).ISFType).ArtRange < 1 Or Not (CombatType = ARTATTACK Or CombatType = SEAARTATTACK) Then
                                     ' Attacking individuals take their own hex's default
                                     ' entrenchment, except artillery in artillery combat, which
                                     ' keeps its current value.
@@ -3577,7 +3577,7 @@ Public Class CombatClass
                     ' Attacking artillery, air and naval SFs take the retreat hex's default
                     ' entrenchment, except in artillery combat.
                     If UList(tunr).Uattacker = 1 Then
-                        If Not (CombatType = 3 Or CombatType = 4) Then
+                        If Not (CombatType = ARTATTACK Or CombatType = SEAARTATTACK) Then
                             If game.Data.SFTypeObj(game.Data.SFObj(testsf).Type).ArtRange > 0 Or game.Data.SFTypeObj(game.Data.SFObj(testsf).Type).Theater > 0 Then
                                 game.Data.SFObj(game.Data.UnitObj(unr).SFList(sf)).CurrentEntrench = game.Data.LandscapeTypeObj(game.Data.HexObj(UList(tunr).UCanRetreat.x, UList(tunr).UCanRetreat.y).LandscapeType).DefBonus(game.Data.SFTypeObj(game.Data.SFObj(game.Data.UnitObj(unr).SFList(sf)).Type).UnitGroup)
                             End If
@@ -4232,7 +4232,7 @@ Public Class CombatClass
         bestscore = 0
 
         ' Defenders in artillery combat only fire back when RuleVar(142) is at least 1.
-        If CombatType = 3 Or CombatType = 4 Then
+        If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
             If IList(inr).IAttacker = 0 Then
                 If game.Data.RuleVar(142) < 1 Then
                     FindOpponent = -1
@@ -4242,7 +4242,7 @@ Public Class CombatClass
         End If
 
         ' Paradroppers hold fire until round 6.
-        If CombatType = 9 Then 'paradrop
+        If CombatType = PARADROP Then
             If IList(inr).IParadropper = True Then
                 If CombatRound < 6 Then
                     FindOpponent = -1
@@ -4263,7 +4263,7 @@ Public Class CombatClass
 
                 targetgroup = game.Data.SFTypeObj(IList(c).ISFType).UnitGroup
 
-                If CombatType = 3 Or CombatType = 4 Then
+                If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
                     tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(targetgroup)
                 Else
                     tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(targetgroup)
@@ -4320,7 +4320,7 @@ Public Class CombatClass
 
                     targetgroup = game.Data.SFTypeObj(IList(tempc).ISFType).UnitGroup
 
-                    If CombatType = 3 Or CombatType = 4 Then
+                    If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
                         tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavArtTarget(targetgroup)
                     Else
                         tempval = game.Data.SFTypeObj(IList(inr).ISFType).FavTarget(targetgroup)
@@ -4420,7 +4420,7 @@ Public Class CombatClass
         Dim ok As Integer
 
         ' Defending artillery in artillery combat must have the attacker within ArtRange.
-        If CombatType = 3 Or CombatType = 4 Then
+        If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
             If IList(attnr).IAttacker = 0 Then
 
                 dx = game.Data.UnitObj(IList(attnr).IUnr).X
@@ -4455,7 +4455,7 @@ Public Class CombatClass
             End If
         End If
 
-        If CombatType = 3 Or CombatType = 4 Then
+        If CombatType = ARTATTACK Or CombatType = SEAARTATTACK Then
             targetgroup = game.Data.SFTypeObj(IList(defnr).ISFType).UnitGroup
             attval = game.Data.SFTypeObj(IList(attnr).ISFType).AttackArt(targetgroup)
             If attval = 0 Then
@@ -4525,7 +4525,7 @@ Public Class CombatClass
                 End If
 
                 ' In CombatType 2, naval shooters cannot hit backbench air over a land hex.
-                If CombatType = 2 Then
+                If CombatType = SEAATTACK Then
                     If game.Data.SFTypeObj(IList(defnr).ISFType).BackBench = True Then
                         If game.Data.SFTypeObj(IList(defnr).ISFType).Theater = 2 Then
                             If game.Data.SFTypeObj(IList(attnr).ISFType).Theater = 1 Then

@@ -327,7 +327,7 @@ Public Class ListSubPartClass
 
         Dim maxsize As Integer
         Dim oy As Integer = y
-        y = Int(y / 16)
+        y = Int(y / ItemSize)
 
         Dim yoffset As Integer = 0
         Dim endy As Integer = 2
@@ -395,7 +395,7 @@ Public Class ListSubPartClass
 
         Dim maxsize As Integer
         Dim oy As Integer = y
-        y = Int(y / 16)
+        y = Int(y / ItemSize)
 
         Dim yoffset As Integer = 0
         Dim endy As Integer = 2

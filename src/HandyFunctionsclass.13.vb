@@ -40,9 +40,6 @@ Partial Public Class HandyFunctionsclass
             Dim bytes1(4096) As Byte
 
             Do While readlen > 0
-                If readlen < 4097 Then
-                    readlen = readlen
-                End If
                 readlen = unzipinzipstream.Read(bytes1, 0, bytes1.Length)
                 w.Write(bytes1, 0, readlen)
             Loop

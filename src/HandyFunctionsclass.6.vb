@@ -298,7 +298,6 @@ Partial Public Class HandyFunctionsclass
             End If
 
             If sfentry > -1 Then
-                sfnr = sfnr
                 ' Each stat is a Qty-weighted average floored by Int. Example: Xp 50 on 10 troops
                 ' plus Xp 20 on 5 gives (500+100)/15 = 40. Qty must still hold the old amount
                 ' here, so it is raised only after all averages.
@@ -365,7 +364,6 @@ Partial Public Class HandyFunctionsclass
         End If
 
         If sfentry > -1 Then
-            sfnr = sfnr
             game.Data.SFObj(sfnr).Qty = game.Data.SFObj(sfnr).Qty - qty
 
             If game.Data.SFObj(sfnr).Qty < 1 Then

@@ -338,8 +338,6 @@ Partial Public Class HandyFunctionsclass
 
                             If (overruleownership <= -1 AndAlso game.Data.HexObj(x, y).Regime = -1) Then
                                 .Ownership = game.HandyFunctionsObj.GetRegimeForForceForHex(x, y)
-                            ElseIf overruleownership <= -1 Then
-                                .Ownership = game.Data.HexObj(x, y).Regime
                             End If
 
                             .SFType = game.HandyFunctionsObj.GetDominantSfTypeForHex(x, y, regnr)

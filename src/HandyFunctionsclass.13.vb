@@ -142,8 +142,6 @@ Partial Public Class HandyFunctionsclass
                     Try
                         FileInfo = New System.IO.FileInfo(savename)
                         If FileInfo.Length = HttpWResp.ContentLength Then
-                            ResponseStream.Close()
-                            HttpWResp.Close()
                             HttpWReq = Nothing
                             Exit Function
                         End If
@@ -153,17 +151,12 @@ Partial Public Class HandyFunctionsclass
                 End If
                 Dim ByteBuffer(1000000) As Byte
                 Dim As_B As Integer = ByteBuffer.Length
-                Dim BytesRd As Integer = 0
                 FLs = New System.IO.FileStream(savename, IO.FileMode.Create, IO.FileAccess.Write)
                 Do
                     Dim n As Integer = ResponseStream.Read(ByteBuffer, 0, As_B)
                     If n = 0 Then Exit Do
                     FLs.Write(ByteBuffer, 0, n)
-                    BytesRd += n
                 Loop
-                ResponseStream.Close()
-                FLs.Close()
-                HttpWResp.Close()
                 HttpWReq = Nothing
                 Exit Function
             Finally

@@ -2597,6 +2597,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
 
     Sub RemoveEvent(ByVal nr As Integer)
+        ChangeEventNr2(nr, -1)
         If nr < EventCounter Then
             For i As Integer = nr To EventCounter - 1
                 EventObj(i) = EventObj(i + 1)
@@ -2604,7 +2605,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
             Next
         End If
 
-        ChangeEventNr2(EventCounter, -1)
         EventCounter -= 1
         If EventCounter <> -1 Then ReDim Preserve EventObj(EventCounter)
 
@@ -2886,6 +2886,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
         info.AddValue("AutoSave", AutoSave)
         info.AddValue("MapLoop", MapLoop)
         info.AddValue("LoadGame", LoadGame)
+        info.AddValue("TerrorMode", TerrorMode)
 
 
     End Sub
@@ -3112,12 +3113,27 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
         Dim x As New IO.FileStream(fileloc, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         Dim formatter As New BinaryFormatter()
+        formatter.Binder = New SaveFileBinder()
         deserialize = CType(formatter.Deserialize(x), DataClass)
         x.Flush()
         x.Close()
         If deserialize.RuleVar(306) = 0 Then deserialize.RuleVar(306) = 0.3
 
     End Function
+
+    ''' <summary>
+    ''' Lets a scenario or saved game file name only the game's own classes, so a file from elsewhere can build no other type.
+    ''' </summary>
+    Private Class SaveFileBinder
+        Inherits SerializationBinder
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            If New Reflection.AssemblyName(assemblyName).Name = GetType(DataClass).Assembly.GetName().Name Then
+                Dim found As Type = GetType(DataClass).Assembly.GetType(typeName)
+                If Not found Is Nothing Then Return found
+            End If
+            Throw New SerializationException("The file holds a type that is not part of a scenario: " & typeName)
+        End Function
+    End Class
 
     Sub LoadGraphics()
 
@@ -3161,7 +3177,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
     End Sub
     Sub EventPicKill()
-        For i As Integer = 0 To 5
+        For i As Integer = 0 To EventPicCounter
             BitmapStore.RemoveBitmapNr(EventPicNr(i))
         Next
     End Sub
@@ -3203,9 +3219,9 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
 
         Else
-            EventPicName(i) = ""
-            EventPicNr(i) = -1
-            EventPicCounter = -1
+            EventPicName(nr) = ""
+            EventPicNr(nr) = -1
+            EventPicCounter -= 1
         End If
 
     End Sub

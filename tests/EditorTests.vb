@@ -165,6 +165,19 @@ Public Class EditorTests
         Assert.Equal(1, game.Data.RegimeObj(0).ActionCardCounter)
         Assert.Equal(0, game.Data.RegimeObj(0).ActionCard(0))
         Assert.Equal(0, game.Data.RegimeObj(0).ActionCard(1))
+
+        ' Events: a card that ran the removed event runs none, a card of a later event follows it down.
+        PickList(screen, 10)
+        ClickButton(screen, 0, 0)
+        ClickButton(screen, 0, 0)
+        game.Data.AddActionCard()
+        game.Data.ActionCardObj(0).ExecuteEvent = 0
+        game.Data.ActionCardObj(1).ExecuteEvent = 1
+        PickItem(screen, 0)
+        ClickButton(screen, 0, 1)
+        Assert.Equal(0, game.Data.EventCounter)
+        Assert.Equal(-1, game.Data.ActionCardObj(0).ExecuteEvent)
+        Assert.Equal(0, game.Data.ActionCardObj(1).ExecuteEvent)
     End Sub
 
     <Fact>

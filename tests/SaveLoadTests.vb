@@ -18,6 +18,7 @@ Public Class SaveLoadTests
         data.AddLoc(5, 6)
         data.HexObj(5, 6).Location = 0
         data.LocObj(0).Name = "Harbour"
+        data.TerrorMode = True
 
         Dim file As String = System.IO.Path.Combine(TempFolder(), "test.pt2")
         data.serialize(file)
@@ -35,5 +36,6 @@ Public Class SaveLoadTests
         Assert.Equal(0, loaded.HexObj(3, 4).UnitList(0))
         Assert.Equal(0, loaded.HexObj(5, 6).Location)
         Assert.Equal("Harbour", loaded.LocObj(0).Name)
+        Assert.True(loaded.TerrorMode)
     End Sub
 End Class
